@@ -134,8 +134,12 @@ Public Class Form1
     <STAThread()> _
     Public Shared Sub Main()
         ' Windows Forms needs the STA thread. The whole job runs inside Form1_Load, and the form
-        ' closes itself when it is done.
-        Application.Run(New Form1)
+        ' closes itself when it is done. Mono then raises ObjectDisposedException as Run tries to
+        ' show the closed form; the job is finished by that time.
+        Try
+            Application.Run(New Form1)
+        Catch ex As ObjectDisposedException
+        End Try
     End Sub
 
     Public Sub New()

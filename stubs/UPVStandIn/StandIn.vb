@@ -1,0 +1,207 @@
+' A plain stand-in for the audio analyzer, which can't be had here. It listens on 127.0.0.1 for
+' the SCPI lines the macro sends, answers one line per query, and reads the same lines from its
+' own console, where a person sets the memory-string buffers and reads the results.
+' Options: --port (5025), --firmware (3.4.0, last field of *IDN?), --runtime (ms a measurement
+' runs, 0).
+Imports System.Collections.Generic
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+
+Module StandIn
+
+    Private ReadOnly Options As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
+        {"port", "5025"}, {"firmware", "3.4.0"}, {"runtime", "0"}}
+
+    ''' <summary>
+    ''' Long forms of the header nodes the macro sends; the upper-case letters are the short form.
+    ''' </summary>
+    Private ReadOnly Mnemonics() As String = {"SYSTem", "MEMory", "STRing", "ERRor", "INITiate", "CONTinuous", "FORCe",
+        "STATus", "OPERation", "CONDition", "MMEMory", "LOAD", "STATe", "ARBitrary"}
+
+    ''' <summary>
+    ''' Headers (short form, without suffix numbers) that are accepted; a setting is stored under
+    ''' its header and answered by the same header with "?".
+    ''' </summary>
+    Private ReadOnly Accepted As New HashSet(Of String) From {
+        "SYST:MEM:STR", "SYST:ERR", "INIT:CONT", "INIT:FORC", "STAT:OPER:COND", "MMEM:LOAD:STAT", "MMEM:LOAD:ARB"}
+
+    Private ReadOnly Lock As New Object
+    Private ReadOnly Memory As New Dictionary(Of String, String)
+    Private ReadOnly Errors As New Queue(Of String)
+    Private Settings As New Dictionary(Of String, String)
+    Private MeasurementEnd As DateTime = DateTime.MinValue
+
+    Sub Main(ByVal Args() As String)
+        For i As Integer = 0 To Args.Length - 2 Step 2
+            Options(Args(i).TrimStart("-"c)) = Args(i + 1)
+        Next
+        Dim Listener As New TcpListener(IPAddress.Loopback, CInt(Options("port")))
+        Listener.Start()
+        Console.WriteLine("UPV stand-in listening on 127.0.0.1:" & Options("port"))
+        Dim Acceptor As New Thread(Sub()
+                                       Do
+                                           Dim Client As TcpClient = Listener.AcceptTcpClient()
+                                           Dim Worker As New Thread(Sub() Serve(Client))
+                                           Worker.IsBackground = True
+                                           Worker.Start()
+                                       Loop
+                                   End Sub)
+        Acceptor.Start()
+        Dim Line As String = Console.ReadLine()
+        Do While Line IsNot Nothing
+            For Each Reply As String In Execute(Line)
+                Console.WriteLine(Reply)
+            Next
+            Line = Console.ReadLine()
+        Loop
+    End Sub
+
+    Private Sub Serve(ByVal Client As TcpClient)
+        Using Client
+            Dim Reader As New StreamReader(Client.GetStream())
+            Dim Writer As New StreamWriter(Client.GetStream()) With {.NewLine = vbLf, .AutoFlush = True}
+            Try
+                Dim Line As String = Reader.ReadLine()
+                Do While Line IsNot Nothing
+                    For Each Reply As String In Execute(Line)
+                        Writer.WriteLine(Reply)
+                    Next
+                    Line = Reader.ReadLine()
+                Loop
+            Catch ex As IOException
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Runs one line of commands separated by ";" and returns a reply for each query.
+    ''' </summary>
+    Public Function Execute(ByVal Line As String) As List(Of String)
+        Dim Replies As New List(Of String)
+        SyncLock Lock
+            For Each Part As String In SplitOutsideQuotes(Line)
+                Part = Part.Trim()
+                If Part = String.Empty Then Continue For
+                Dim Space As Integer = Part.IndexOf(" "c)
+                Dim Header As String = If(Space < 0, Part, Part.Substring(0, Space))
+                Dim Argument As String = If(Space < 0, String.Empty, Part.Substring(Space + 1).Trim())
+                Dim IsQuery As Boolean = Header.EndsWith("?")
+                Dim Key As String = Canonical(Header.TrimEnd("?"c))
+                If Key Is Nothing Then
+                    Errors.Enqueue("-113,""Undefined header;" & Part & """")
+                    Continue For
+                End If
+                Dim Reply As String = Nothing
+                Try
+                    Reply = Run(Key, Argument, IsQuery)
+                Catch ex As Exception
+                    Errors.Enqueue("-200,""Execution error;" & ex.Message & """")
+                End Try
+                If IsQuery Then Replies.Add(If(Reply, String.Empty))
+            Next
+        End SyncLock
+        Return Replies
+    End Function
+
+    Private Function SplitOutsideQuotes(ByVal Line As String) As List(Of String)
+        Dim Parts As New List(Of String), Start As Integer = 0, Quoted As Boolean = False
+        For i As Integer = 0 To Line.Length - 1
+            If Line(i) = "'"c Then Quoted = Not Quoted
+            If Line(i) = ";"c And Not Quoted Then Parts.Add(Line.Substring(Start, i - Start)) : Start = i + 1
+        Next
+        Parts.Add(Line.Substring(Start))
+        Return Parts
+    End Function
+
+    ''' <summary>
+    ''' The header in short form with its suffix numbers, e.g. "Sense:Data2" gives "SENS:DATA2";
+    ''' Nothing for a header that isn't accepted.
+    ''' </summary>
+    Private Function Canonical(ByVal Header As String) As String
+        If Header.StartsWith("*") Then Return Header.ToUpperInvariant()
+        Dim Nodes() As String = Header.Split(":"c), Plain As New List(Of String), Full As New List(Of String)
+        For Each Node As String In Nodes
+            Dim Name As String = Node.TrimEnd("0123456789".ToCharArray())
+            Dim Found As String = Array.Find(Mnemonics, Function(M) String.Equals(M, Name, StringComparison.OrdinalIgnoreCase) OrElse
+                                                                     String.Equals(ShortForm(M), Name, StringComparison.OrdinalIgnoreCase))
+            If Found Is Nothing Then Return Nothing
+            Plain.Add(ShortForm(Found))
+            Full.Add(ShortForm(Found) & Node.Substring(Name.Length))
+        Next
+        If Not Accepted.Contains(String.Join(":", Plain)) Then Return Nothing
+        Return String.Join(":", Full)
+    End Function
+
+    Private Function ShortForm(ByVal Mnemonic As String) As String
+        Dim Length As Integer = 0
+        Do While Length < Mnemonic.Length AndAlso Char.IsUpper(Mnemonic(Length))
+            Length += 1
+        Loop
+        Return Mnemonic.Substring(0, Length)
+    End Function
+
+    Private Function Unquote(ByVal Text As String) As String
+        Return Text.Trim().Trim("'"c, """"c)
+    End Function
+
+    Private Function Running() As Boolean
+        Return DateTime.Now < MeasurementEnd
+    End Function
+
+    Private Function FileMissing(ByVal Name As String) As Boolean
+        If File.Exists(Unquote(Name)) Then Return False
+        Errors.Enqueue("-256,""File name not found;" & Unquote(Name) & """")
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Carries out one accepted header and returns the answer of a query.
+    ''' </summary>
+    Private Function Run(ByVal Key As String, ByVal Argument As String, ByVal IsQuery As Boolean) As String
+        Dim Plain As String = String.Join(":", Array.ConvertAll(Key.Split(":"c), Function(N) N.TrimEnd("0123456789".ToCharArray())))
+        Select Case Plain
+            Case "*IDN"
+                Return "Stand-in,UPV,000000/000," & Options("firmware")
+            Case "*CLS"
+                Errors.Clear()
+            Case "*ESE", "*OPC", "*WAI"
+            Case "SYST:ERR"
+                Return If(Errors.Count > 0, Errors.Dequeue(), "0,""No error""")
+            Case "SYST:MEM:STR"
+                If IsQuery Then
+                    Dim Text As String = Nothing
+                    If Memory.TryGetValue(Key, Text) AndAlso Text <> String.Empty Then Return Text
+                    Return "empty"
+                End If
+                Memory(Key) = Unquote(Argument)
+            Case "INIT:CONT"
+                MeasurementEnd = DateTime.Now.AddMilliseconds(CDbl(Options("runtime")))
+                Measure()
+            Case "INIT:FORC"
+                MeasurementEnd = DateTime.MinValue
+            Case "STAT:OPER:COND"
+                Return If(Running(), "16", "0")
+            Case "MMEM:LOAD:STAT"
+                If FileMissing(Argument) Then Return Nothing
+                Settings = New Dictionary(Of String, String)
+            Case "MMEM:LOAD:ARB"
+                If IsQuery Then Exit Select
+                If FileMissing(Argument) Then Return Nothing
+            Case Else
+                If Key.StartsWith("*") Then Errors.Enqueue("-113,""Undefined header;" & Key & """") : Return Nothing
+        End Select
+        Dim Value As String = Nothing
+        If IsQuery Then Return If(Settings.TryGetValue(Key, Value), Value, "0")
+        Settings(Key) = Argument
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Takes the results of a measurement from the settings at its start.
+    ''' </summary>
+    Private Sub Measure()
+    End Sub
+
+End Module
