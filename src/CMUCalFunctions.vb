@@ -37,6 +37,11 @@ Namespace Global.PELLEVO
         ''' </summary>
         Const NaN As Double = 3.402823466385E+38
 
+        ''' <summary>
+        ''' Generator voltage in V that the calibrations play.
+        ''' </summary>
+        Const CalibrationVoltage As Double = 0.5
+
         Private WithEvents MeasureBox As New POLQA_Cal_Macro.Measuring
         Private ResultBox As New POLQA_Cal_Macro.ResultDisplay
         Private _BreakMeasurement As Boolean = False
@@ -49,12 +54,13 @@ Namespace Global.PELLEVO
 #Region "Private Procedures"
 
         ''' <summary>
-        ''' In remote mode the message is stored and CompletionCode.ErrorOccurred set; otherwise the
-        ''' progress window is hidden and a modal box shows both texts.
+        ''' In remote mode the message is stored on one line, as the buffer holds it, and
+        ''' CompletionCode.ErrorOccurred set; otherwise the progress window is hidden and a modal box
+        ''' shows both texts.
         ''' </summary>
         Private Sub ProcessErrorMessage(ByVal Caption As String, ByVal MessageText1 As String, ByVal MessageText2 As String)
             If _RemoteControlled Then
-                _ErrorMessage = MessageText1
+                _ErrorMessage = MessageText1.Replace(vbCrLf, " ")
                 _Success = CompletionCode.ErrorOccurred
             Else
                 MeasureBox.Hide()
@@ -109,6 +115,110 @@ Namespace Global.PELLEVO
         Private Function NotAvailable() As Double
             _ErrorMessage = "not available yet"
             Return NaN
+        End Function
+
+        ''' <summary>
+        ''' Sends the commands in turn and checks the break flag after each; a break ends the
+        ''' measurement and returns False.
+        ''' </summary>
+        Private Function Send(ByVal ParamArray Commands() As String) As Boolean
+            For Each Command As String In Commands
+                UPVCommand(Command)
+                If _BreakMeasurement Then EndMeasuring() : Return False
+            Next
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Loads the set-up and the filters it is given, as DelayMeasurementFunctions.LoadSetup
+        ''' does: the generator filter into user filter slot 9, the analyzer filter into slot 8.
+        ''' </summary>
+        Private Function LoadState(ByVal SetupFile As String, ByVal GenFiltFile As String, ByVal AnFiltFile As String) As Boolean
+            If Not System.IO.File.Exists(SetupFile) Then
+                ProcessErrorMessage("Load Setup", "Setup file" & vbCrLf & "'" & SetupFile & "'" & vbCrLf & "does not exist.", "Open existing setup file and re-try!")
+                Return False
+            End If
+            If Not Send("MMEMory:LOAD:STATe '" & SetupFile & "'") Then Return False
+            If GenFiltFile <> String.Empty Then
+                If Not Send("SENSe:UFILter9 FILE", "SENSe:UFILter9:FNAMe '" & GenFiltFile & "'", "SOURce:FILTer UFIL9") Then Return False
+            End If
+            If AnFiltFile <> String.Empty Then
+                If Not Send("SENSe:UFILter8 FILE", "SENSe:UFILter8:FNAMe '" & AnFiltFile & "'", "INPut:FILTer UFIL8") Then Return False
+            End If
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' One calibration measurement under the Measuring window: loads the set-up with its
+        ''' filters, sends the Generator commands and switches the output on (off when Generator is
+        ''' Nothing), measures once and returns the RMS level in V on analyzer channel AnaChannel,
+        ''' or the NaN sentinel on a failure or break. Speech plays the set-up's speech signal once
+        ''' with the RMS taken over its play time, as LoadSetupPrecondition does.
+        ''' </summary>
+        Private Function CalibrationLevel(ByVal Text As String, ByVal SetupFile As String, ByVal GenFiltFile As String, ByVal AnFiltFile As String, ByVal GenChannel As Byte, ByVal AnaChannel As Byte, ByVal Generator() As String, ByVal Speech As Boolean) As Double
+            Try
+                POLQA_Cal_Macro.UPVRemote.ResetUPVErrorInfo()
+                _ErrorMessage = String.Empty
+                _UPVErrorMessage = String.Empty
+                MeasureBox.MeasurementText = Text
+                MeasureBox.SignalText = SetupFile
+                MeasureBox.Show()
+
+                If Not LoadState(SetupFile, GenFiltFile, AnFiltFile) Then Return NaN
+                If Not Send("OUTPut:CHANnel CH" & GenChannel.ToString, "INPut:CHANnel CH" & AnaChannel.ToString, "SENSe:FUNCtion RMS") Then Return NaN
+                If Generator Is Nothing Then
+                    If Not Send("OUTPut OFF") Then Return NaN
+                Else
+                    If Not Send(Generator) OrElse Not Send("OUTPUT ON; *WAI") Then Return NaN
+                End If
+
+                If Speech Then
+                    If Not Send("SOUR:PLAY:REST OFF") Then Return NaN
+                    Dim TotalTime As Double = Val(UPVQuery("SOUR:PLAY:TIME?"))
+                    If _BreakMeasurement Then EndMeasuring() : Return NaN
+                    If Not Send("SENSe:FUNCtion:APERture:MODE VALue", "SENSe:VOLTage:APERture " & TotalTime.ToString("0.00000") & " S") Then Return NaN
+                    POLQA_Cal_Macro.UPVRemote.UPVStartRestart()
+                Else
+                    POLQA_Cal_Macro.UPVRemote.UPVStartSingle()
+                End If
+                CheckUPVError("INIT:CONT")
+                If _BreakMeasurement Then EndMeasuring() : Return NaN
+
+                Dim LevelText As String = UPVQuery("SENSe:DATA" & AnaChannel.ToString & "?")
+                If _BreakMeasurement Then EndMeasuring() : Return NaN
+                Return Val(LevelText)
+
+            Catch Ex As Exception
+                ProcessErrorMessage(Text, "Error during " & Text & ".", String.Empty)
+                Return NaN
+            Finally
+                MeasureBox.Hide()
+            End Try
+        End Function
+
+        Private Function Volts(ByVal Value As Double) As String()
+            Return New String() {"SOURce:VOLTage " & Value.ToString("0.000000") & " V"}
+        End Function
+
+        ''' <summary>
+        ''' Generator channel 1 through GenFilterFile, level on analyzer channel 2 (the decoder):
+        ''' the generator voltage that gives the decoder's reference, raised by NetworkLevel dB.
+        ''' </summary>
+        Private Function MobileInput(ByVal Text As String, ByVal SetupFile As String, ByVal DecoderCalValue As Double, ByVal GenFilterFile As String, ByVal NetworkLevel As Double, ByVal Speech As Boolean) As Double
+            Dim Level As Double = CalibrationLevel(Text, SetupFile, GenFilterFile, String.Empty, 1, 2, Volts(CalibrationVoltage), Speech)
+            If Not (Level < NaN) Then Return NaN
+            Return CalibrationVoltage * DecoderCalValue * 10 ^ (NetworkLevel / 20) / Level
+        End Function
+
+        ''' <summary>
+        ''' AValue is the generator voltage played on GenChannel, BValue the level that arrives on
+        ''' AnaChannel; both are the sentinel on failure.
+        ''' </summary>
+        Private Function InOut(ByVal Text As String, ByVal SetupFile As String, ByVal GenChannel As Byte, ByVal AnaChannel As Byte, ByVal GenFilterFile As String, ByVal AnaFilterFile As String, ByVal Speech As Boolean) As ValuePair
+            Dim Result As ValuePair
+            Result.BValue = CalibrationLevel(Text, SetupFile, GenFilterFile, AnaFilterFile, GenChannel, AnaChannel, Volts(CalibrationVoltage), Speech)
+            Result.AValue = If(Result.BValue < NaN, CalibrationVoltage, NaN)
+            Return Result
         End Function
 
 #End Region
@@ -169,35 +279,46 @@ Namespace Global.PELLEVO
 
 #Region "Public Procedures"
 
+        ''' <summary>
+        ''' Generator off; the radio tester plays its reference into the speech decoder, whose level
+        ''' on analyzer channel 2 is the value.
+        ''' </summary>
         Public Function DecoderCal(ByVal SetupFile As String) As Double
-            Return NotAvailable()
+            Return CalibrationLevel("Decoder calibration", SetupFile, String.Empty, String.Empty, 2, 2, Nothing, False)
         End Function
 
+        ''' <summary>
+        ''' Generator channel 2 into the speech encoder, level on analyzer channel 2: the generator
+        ''' voltage that gives the decoder's reference.
+        ''' </summary>
         Public Function EncoderCal(ByVal SetupFile As String, ByVal DecoderCalValue As Double) As Double
-            Return NotAvailable()
+            Dim Level As Double = CalibrationLevel("Encoder calibration", SetupFile, String.Empty, String.Empty, 2, 2, Volts(CalibrationVoltage), False)
+            If Not (Level < NaN) Then Return NaN
+            Return CalibrationVoltage * DecoderCalValue / Level
         End Function
 
         Public Function MobileInputCal(ByVal SetupFile As String, ByVal DecoderCalValue As Double, ByVal GenFilterFile As String, ByVal NetworkLevel As Double) As Double
-            Return NotAvailable()
+            Return MobileInput("Mobile input calibration", SetupFile, DecoderCalValue, GenFilterFile, NetworkLevel, False)
         End Function
 
         Public Function MobileInputSpeechCal(ByVal SetupFile As String, ByVal DecoderCalValue As Double, ByVal GenFilterFile As String, ByVal NetworkLevel As Double) As Double
-            Return NotAvailable()
+            Return MobileInput("Mobile input speech calibration", SetupFile, DecoderCalValue, GenFilterFile, NetworkLevel, True)
         End Function
 
+        ''' <summary>
+        ''' Generator channel 2 at 0 dBr against EncoderCalValue; the level the phone gives on
+        ''' analyzer channel 1 is the value.
+        ''' </summary>
         Public Function MobileOutputCal(ByVal SetupFile As String, ByVal EncoderCalValue As Double) As Double
-            Return NotAvailable()
+            Return CalibrationLevel("Mobile output calibration", SetupFile, String.Empty, String.Empty, 2, 1, New String() {"SOURce:VOLTage:REFerence " & EncoderCalValue.ToString("0.000000") & " V", "SOURce:VOLTage 0 DBR"}, False)
         End Function
 
         Public Function InOutCal(ByVal SetupFile As String, ByVal GenChannel As Byte, ByVal AnaChannel As Byte, ByVal GenFilterFile As String, ByVal AnaFilterFile As String) As ValuePair
-            Dim Result As ValuePair
-            Result.AValue = NotAvailable()
-            Result.BValue = NaN
-            Return Result
+            Return InOut("In/out calibration", SetupFile, GenChannel, AnaChannel, GenFilterFile, AnaFilterFile, False)
         End Function
 
         Public Function InOutSpeechCal(ByVal SetupFile As String, ByVal GenChannel As Byte, ByVal AnaChannel As Byte, ByVal GenFilterFile As String, ByVal AnaFilterFile As String) As ValuePair
-            Return InOutCal(SetupFile, GenChannel, AnaChannel, GenFilterFile, AnaFilterFile)
+            Return InOut("In/out speech calibration", SetupFile, GenChannel, AnaChannel, GenFilterFile, AnaFilterFile, True)
         End Function
 
         Public Function LoadSetup(ByVal GenChannel As Byte, ByVal AnaChannel As Byte, ByVal OutCal As Double, ByVal InCal As Double, ByVal SetupFile As String, ByVal SignalFile As String, ByVal Gain As Double, ByVal GenFiltFile As String, ByVal AnFiltFile As String, ByVal ScaleToFS As Boolean) As Boolean

@@ -51,6 +51,19 @@ Public Class MacroRun
         Return Path.Combine(StartFolder, "D:\UPV\POLQA_CAL\" & Name)
     End Function
 
+    ''' <summary>
+    ''' Makes an empty file of that name in the start folder, where the macro and the stand-in find
+    ''' it, and returns the name.
+    ''' </summary>
+    Public Function MakeFile(ByVal Name As String) As String
+        File.WriteAllText(Path.Combine(StartFolder, Name), String.Empty)
+        Return Name
+    End Function
+
+    Public Function Lines(ByVal WorkFileName As String) As String()
+        Return File.ReadAllLines(WorkFile(WorkFileName))
+    End Function
+
     Public Function Query(ByVal Command As String) As String
         Client.Write(Command)
         Return Client.Read()

@@ -2,7 +2,8 @@
 ' the SCPI lines the macro sends, answers one line per query, and reads the same lines from its
 ' own console, where a person sets the memory-string buffers and reads the results.
 ' Options: --port (5025), --firmware (3.4.0, last field of *IDN?), --runtime (ms a measurement
-' runs, 0).
+' runs, 0), --gain (path gain from generator to analyzer, 0.5), --decoder (V the radio tester's
+' speech decoder gives on analyzer channel 2 while the generator is off, 0.3).
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Net
@@ -12,20 +13,25 @@ Imports System.Threading
 Module StandIn
 
     Private ReadOnly Options As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
-        {"port", "5025"}, {"firmware", "3.4.0"}, {"runtime", "0"}}
+        {"port", "5025"}, {"firmware", "3.4.0"}, {"runtime", "0"}, {"gain", "0.5"}, {"decoder", "0.3"}}
 
     ''' <summary>
     ''' Long forms of the header nodes the macro sends; the upper-case letters are the short form.
     ''' </summary>
     Private ReadOnly Mnemonics() As String = {"SYSTem", "MEMory", "STRing", "ERRor", "INITiate", "CONTinuous", "FORCe",
-        "STATus", "OPERation", "CONDition", "MMEMory", "LOAD", "STATe", "ARBitrary"}
+        "STATus", "OPERation", "CONDition", "MMEMory", "LOAD", "STATe", "ARBitrary", "SOURce", "VOLTage", "REFerence",
+        "TOTal", "OUTPut", "CHANnel", "INPut", "SENSe", "FUNCtion", "APERture", "MODE", "DATA", "UFILter", "FNAMe", "FILTer",
+        "RANGe", "VALue", "PLAY", "SCALepktofs", "RESTart", "TIME"}
 
     ''' <summary>
     ''' Headers (short form, without suffix numbers) that are accepted; a setting is stored under
     ''' its header and answered by the same header with "?".
     ''' </summary>
     Private ReadOnly Accepted As New HashSet(Of String) From {
-        "SYST:MEM:STR", "SYST:ERR", "INIT:CONT", "INIT:FORC", "STAT:OPER:COND", "MMEM:LOAD:STAT", "MMEM:LOAD:ARB"}
+        "SYST:MEM:STR", "SYST:ERR", "INIT:CONT", "INIT:FORC", "STAT:OPER:COND", "MMEM:LOAD:STAT", "MMEM:LOAD:ARB",
+        "SOUR:VOLT", "SOUR:VOLT:REF", "SOUR:VOLT:TOT", "OUTP", "OUTP:CHAN", "INP:CHAN", "SENS:FUNC", "SENS:FUNC:APER:MODE",
+        "SENS:VOLT:APER", "SENS:DATA", "SENS:UFIL", "SENS:UFIL:FNAM", "SOUR:FILT", "INP:FILT", "SENS:VOLT:RANG:VAL",
+        "SOUR:PLAY:SCAL", "SOUR:PLAY:REST", "SOUR:PLAY:TIME"}
 
     Private ReadOnly Lock As New Object
     Private ReadOnly Memory As New Dictionary(Of String, String)
@@ -186,9 +192,14 @@ Module StandIn
             Case "MMEM:LOAD:STAT"
                 If FileMissing(Argument) Then Return Nothing
                 Settings = New Dictionary(Of String, String)
-            Case "MMEM:LOAD:ARB"
+            Case "MMEM:LOAD:ARB", "SENS:UFIL:FNAM"
                 If IsQuery Then Exit Select
                 If FileMissing(Argument) Then Return Nothing
+                Argument = Unquote(Argument)
+            Case "SOUR:VOLT", "SOUR:VOLT:TOT"
+                If Not IsQuery Then Settings("LEVEL") = Argument
+            Case "SENS:DATA"
+                If IsQuery And Setting("SENS:FUNC") = "RMS" Then Return Level(CInt(Key.Substring(9))).ToString("0.000000###", Globalization.CultureInfo.InvariantCulture) & " V"
             Case Else
                 If Key.StartsWith("*") Then Errors.Enqueue("-113,""Undefined header;" & Key & """") : Return Nothing
         End Select
@@ -196,6 +207,34 @@ Module StandIn
         If IsQuery Then Return If(Settings.TryGetValue(Key, Value), Value, "0")
         Settings(Key) = Argument
         Return Nothing
+    End Function
+
+    Private Function Setting(ByVal Key As String) As String
+        Dim Value As String = Nothing
+        If Settings.TryGetValue(Key, Value) Then Return Value.ToUpperInvariant()
+        Return String.Empty
+    End Function
+
+    Private Function Number(ByVal Name As String) As Double
+        Return Double.Parse(Options(Name), Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>
+    ''' The generator's voltage in V: its level in V, or in DBR against the reference.
+    ''' </summary>
+    Private Function GeneratorVoltage() As Double
+        Dim Level As String = Setting("LEVEL")
+        If Level.EndsWith("DBR") Then Return Val(Setting("SOUR:VOLT:REF")) * 10 ^ (Val(Level) / 20)
+        Return Val(Level)
+    End Function
+
+    ''' <summary>
+    ''' RMS level in V on an analyzer channel: the generator voltage times the path gain while the
+    ''' output is on; else the tester's decoder reference on channel 2 and a floor on channel 1.
+    ''' </summary>
+    Private Function Level(ByVal Channel As Integer) As Double
+        If Setting("OUTP") = "ON" Then Return GeneratorVoltage() * Number("gain")
+        Return If(Channel = 2, Number("decoder"), 0.000001)
     End Function
 
     ''' <summary>
