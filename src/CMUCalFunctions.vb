@@ -112,11 +112,6 @@ Namespace Global.PELLEVO
             _BreakMeasurement = False
         End Sub
 
-        Private Function NotAvailable() As Double
-            _ErrorMessage = "not available yet"
-            Return NaN
-        End Function
-
         ''' <summary>
         ''' Sends the commands in turn and checks the break flag after each; a break ends the
         ''' measurement and returns False.
@@ -221,6 +216,37 @@ Namespace Global.PELLEVO
             Return Result
         End Function
 
+        Private Function LoadPOLQASetup(ByVal GenChannel As Byte, ByVal AnaChannel As Byte, ByVal OutCal As Double, ByVal InCal As Double, ByVal SetupFile As String, ByVal SignalFile As String, ByVal Gain As Double, ByVal GenFiltFile As String, ByVal AnFiltFile As String, ByVal ScaleToFS As Boolean, ByVal PlayMode As String) As Boolean
+            Try
+                POLQA_Cal_Macro.UPVRemote.ResetUPVErrorInfo()
+                _ErrorMessage = String.Empty
+                _UPVErrorMessage = String.Empty
+                If Not LoadState(SetupFile, GenFiltFile, AnFiltFile) Then Return False
+
+                If SignalFile <> String.Empty Then
+                    If System.IO.File.Exists(SignalFile) Then
+                        If Not Send("MMEMory:LOAD:ARBitrary '" & SignalFile & "'") Then Return False
+                        MeasureBox.MeasurementText = "POLQA"
+                        MeasureBox.SignalText = SignalFile
+                    Else
+                        ProcessErrorMessage("Load Setup", "Wave file" & vbCrLf & "'" & SignalFile & "'" & vbCrLf & "does not exist.", "Open existing wave file and re-try!")
+                    End If
+                End If
+                If PlayMode <> String.Empty Then
+                    If Not Send("SOURce:PLAY:MODE " & PlayMode) Then Return False
+                End If
+
+                Return Send("OUTPut:CHANnel CH" & GenChannel.ToString, "INPut:CHANnel CH" & AnaChannel.ToString, _
+                            "SOURce:VOLTage:REFerence " & OutCal.ToString("0.000000") & " V", _
+                            "SOURce:VOLTage:TOTal " & Gain.ToString("0.###") & " DBR", _
+                            "SENSe:VOLTage:RANGe" & AnaChannel.ToString & ":VALue " & (0.71 * InCal).ToString(), _
+                            "SOURce:PLAY:SCALepktofs " & If(ScaleToFS, "ON", "OFF"), "OUTPUT ON; *WAI")
+            Catch Ex As Exception
+                ProcessErrorMessage("Load Setup", "Error while loading setup.", String.Empty)
+                Return False
+            End Try
+        End Function
+
 #End Region
 
 #Region "Public Properties"
@@ -321,19 +347,82 @@ Namespace Global.PELLEVO
             Return InOut("In/out speech calibration", SetupFile, GenChannel, AnaChannel, GenFilterFile, AnaFilterFile, True)
         End Function
 
+        ''' <summary>
+        ''' Loads a POLQA set-up as DelayMeasurementFunctions.LoadSetup does (state, play signal,
+        ''' reference OutCal, level Gain dBr, input range 0.71 x InCal, filters, peak-to-full-scale,
+        ''' output on) and sets the generator and analyzer channels. False on failure.
+        ''' </summary>
         Public Function LoadSetup(ByVal GenChannel As Byte, ByVal AnaChannel As Byte, ByVal OutCal As Double, ByVal InCal As Double, ByVal SetupFile As String, ByVal SignalFile As String, ByVal Gain As Double, ByVal GenFiltFile As String, ByVal AnFiltFile As String, ByVal ScaleToFS As Boolean) As Boolean
-            NotAvailable()
-            Return False
+            Return LoadPOLQASetup(GenChannel, AnaChannel, OutCal, InCal, SetupFile, SignalFile, Gain, GenFiltFile, AnFiltFile, ScaleToFS, String.Empty)
         End Function
 
+        ''' <summary>
+        ''' The same, playing the signal once (PlayModeSingle) or continuously.
+        ''' </summary>
         Public Function LoadSetup(ByVal GenChannel As Byte, ByVal AnaChannel As Byte, ByVal OutCal As Double, ByVal InCal As Double, ByVal SetupFile As String, ByVal SignalFile As String, ByVal Gain As Double, ByVal GenFiltFile As String, ByVal AnFiltFile As String, ByVal ScaleToFS As Boolean, ByVal PlayModeSingle As Boolean) As Boolean
-            NotAvailable()
-            Return False
+            Return LoadPOLQASetup(GenChannel, AnaChannel, OutCal, InCal, SetupFile, SignalFile, Gain, GenFiltFile, AnFiltFile, ScaleToFS, If(PlayModeSingle, "SINGle", "CONTinuous"))
         End Function
 
+        ''' <summary>
+        ''' One POLQA test on the loaded set-up: AnaGain (dB) and Normalize go to the analyzer's
+        ''' POLQA function, one measurement gives the score and the degraded level. Where
+        ''' DegradedDir isn't empty the analyzer stores the degraded recording there, named by time
+        ''' as the curve files are. The row is added to ResultTable and shown; Nothing on failure,
+        ''' with ErrorMessage set.
+        ''' </summary>
         Public Function RunSingleTest(ByVal Normalize As Boolean, ByVal DegradedDir As String, ByVal AnaGain As Double) As TableCollection.ResultRow
-            NotAvailable()
-            Return Nothing
+            Try
+                POLQA_Cal_Macro.UPVRemote.ResetUPVErrorInfo()
+                _ErrorMessage = String.Empty
+                _UPVErrorMessage = String.Empty
+                Dim Row As TableCollection.ResultRow = CType(_ResultTable.NewRow(), TableCollection.ResultRow)
+                Row.Item("Time") = System.DateTime.Now
+
+                Dim Signal As String = UPVQuery("MMEM:LOAD:ARB?")
+                If _BreakMeasurement Then EndMeasuring() : Return Nothing
+                Signal = Signal.Substring(Math.Max(Signal.LastIndexOf("\"c), Signal.LastIndexOf("/"c)) + 1).Trim("'"c)
+                MeasureBox.MeasurementText = "POLQA"
+                MeasureBox.SignalText = Signal
+                MeasureBox.Show()
+
+                If Not Send("SENSe:FUNCtion POLQa", "SENSe:FUNCtion:GAIN " & AnaGain.ToString("0.###") & " DB", "SENSe:FUNCtion:NORMalize " & If(Normalize, "ON", "OFF")) Then Return Nothing
+                POLQA_Cal_Macro.UPVRemote.UPVStartSingle()
+                CheckUPVError("INIT:CONT")
+                If _BreakMeasurement Then EndMeasuring() : Return Nothing
+                Dim MOS As Double = Val(UPVQuery("SENSe:DATA1?"))
+                If _BreakMeasurement Then EndMeasuring() : Return Nothing
+                Dim DegradedLevel As Double = Val(UPVQuery("SENSe:DATA2?"))
+                If _BreakMeasurement Then EndMeasuring() : Return Nothing
+
+                If DegradedDir <> String.Empty Then
+                    Dim DegradedFile As String = DegradedDir & "\" & System.DateTime.Now.ToString("yyMMdd-hhmmss") & ".wav"
+                    If Not Send("MMEMory:STORe:DEGRaded '" & DegradedFile & "'") Then Return Nothing
+                    Row.Item("DegradedFile") = DegradedFile
+                End If
+
+                Row.Item("No") = _ResultTable.Rows.Count + 1
+                Row.Item("Signal") = Signal
+                Row.Item("Normalize") = Normalize
+                Row.Item("AnalyzerGain") = AnaGain
+                Row.Item("MOS") = MOS
+                Row.Item("DegradedLevel") = DegradedLevel
+                _ResultTable.Rows.Add(Row)
+
+                ResultBox.ResultType = "MOS"
+                ResultBox.Signal = Signal
+                ResultBox.MainResult = MOS.ToString("0.000")
+                ResultBox.SecondaryResult = DegradedLevel.ToString("0.00 dBV")
+                ResultBox.Location = New Point(MeasureBox.Location.X + 46, MeasureBox.Location.Y + MeasureBox.Height + 10)
+                ResultBox.Show()
+                System.Windows.Forms.Application.DoEvents()
+                Return Row
+
+            Catch Ex As Exception
+                ProcessErrorMessage("Run Single Test", "Error during POLQA test.", String.Empty)
+                Return Nothing
+            Finally
+                MeasureBox.Hide() : ResultBox.Hide()
+            End Try
         End Function
 
         ''' <summary>

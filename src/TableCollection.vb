@@ -37,6 +37,11 @@ Namespace Global
 
             Public Sub New()
                 MyBase.New("Result")
+                ' MOS stands at column 6; Form1 writes columns 1 to 20 to buffers 107 to 126.
+                AddColumns(Me, "No:Int32,Time:DateTime,Signal:String,Normalize:Boolean,AnalyzerGain:Double,Direction:String," & _
+                               "MOS:Double,DegradedLevel:Double,ReferenceLevel:Double,Delay:Double,DelayMin:Double,DelayMax:Double," & _
+                               "Attenuation:Double,NoiseLevel:Double,SignalToNoise:Double,Bandwidth:String,Mode:String," & _
+                               "Iteration:Int32,AverageIdentifier:String,Comment:String,DegradedFile:String")
             End Sub
 
             Protected Overrides Function GetRowType() As Type

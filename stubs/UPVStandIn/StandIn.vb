@@ -3,7 +3,9 @@
 ' own console, where a person sets the memory-string buffers and reads the results.
 ' Options: --port (5025), --firmware (3.4.0, last field of *IDN?), --runtime (ms a measurement
 ' runs, 0), --gain (path gain from generator to analyzer, 0.5), --decoder (V the radio tester's
-' speech decoder gives on analyzer channel 2 while the generator is off, 0.3).
+' speech decoder gives on analyzer channel 2 while the generator is off, 0.3), --score (the MOS
+' the POLQA function gives, 4.2: the POLQA algorithm can't be had here, so the score is this
+' option's and only the degraded level is modelled).
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Net
@@ -13,7 +15,7 @@ Imports System.Threading
 Module StandIn
 
     Private ReadOnly Options As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
-        {"port", "5025"}, {"firmware", "3.4.0"}, {"runtime", "0"}, {"gain", "0.5"}, {"decoder", "0.3"}}
+        {"port", "5025"}, {"firmware", "3.4.0"}, {"runtime", "0"}, {"gain", "0.5"}, {"decoder", "0.3"}, {"score", "4.2"}}
 
     ''' <summary>
     ''' Long forms of the header nodes the macro sends; the upper-case letters are the short form.
@@ -21,7 +23,7 @@ Module StandIn
     Private ReadOnly Mnemonics() As String = {"SYSTem", "MEMory", "STRing", "ERRor", "INITiate", "CONTinuous", "FORCe",
         "STATus", "OPERation", "CONDition", "MMEMory", "LOAD", "STATe", "ARBitrary", "SOURce", "VOLTage", "REFerence",
         "TOTal", "OUTPut", "CHANnel", "INPut", "SENSe", "FUNCtion", "APERture", "MODE", "DATA", "UFILter", "FNAMe", "FILTer",
-        "RANGe", "VALue", "PLAY", "SCALepktofs", "RESTart", "TIME"}
+        "RANGe", "VALue", "PLAY", "SCALepktofs", "RESTart", "TIME", "GAIN", "NORMalize", "STORe", "DEGRaded"}
 
     ''' <summary>
     ''' Headers (short form, without suffix numbers) that are accepted; a setting is stored under
@@ -31,7 +33,7 @@ Module StandIn
         "SYST:MEM:STR", "SYST:ERR", "INIT:CONT", "INIT:FORC", "STAT:OPER:COND", "MMEM:LOAD:STAT", "MMEM:LOAD:ARB",
         "SOUR:VOLT", "SOUR:VOLT:REF", "SOUR:VOLT:TOT", "OUTP", "OUTP:CHAN", "INP:CHAN", "SENS:FUNC", "SENS:FUNC:APER:MODE",
         "SENS:VOLT:APER", "SENS:DATA", "SENS:UFIL", "SENS:UFIL:FNAM", "SOUR:FILT", "INP:FILT", "SENS:VOLT:RANG:VAL",
-        "SOUR:PLAY:SCAL", "SOUR:PLAY:REST", "SOUR:PLAY:TIME"}
+        "SOUR:PLAY:SCAL", "SOUR:PLAY:REST", "SOUR:PLAY:TIME", "SOUR:PLAY:MODE", "SENS:FUNC:GAIN", "SENS:FUNC:NORM", "MMEM:STOR:DEGR"}
 
     Private ReadOnly Lock As New Object
     Private ReadOnly Memory As New Dictionary(Of String, String)
@@ -200,6 +202,14 @@ Module StandIn
                 If Not IsQuery Then Settings("LEVEL") = Argument
             Case "SENS:DATA"
                 If IsQuery And Setting("SENS:FUNC") = "RMS" Then Return Level(CInt(Key.Substring(9))).ToString("0.000000###", Globalization.CultureInfo.InvariantCulture) & " V"
+                If IsQuery And Setting("SENS:FUNC").StartsWith("POLQ") Then
+                    ' DATA1 the score, DATA2 the degraded level: the level model in dBV plus the analyzer gain.
+                    If Key = "SENS:DATA1" Then Return Options("score")
+                    Return (20 * Math.Log10(Level(2)) + Val(Setting("SENS:FUNC:GAIN"))).ToString("0.000", Globalization.CultureInfo.InvariantCulture) & " DBV"
+                End If
+            Case "MMEM:STOR:DEGR"
+                WriteWave(Unquote(Argument), New Short(4799) {})
+                Return Nothing
             Case Else
                 If Key.StartsWith("*") Then Errors.Enqueue("-113,""Undefined header;" & Key & """") : Return Nothing
         End Select
@@ -236,6 +246,20 @@ Module StandIn
         If Setting("OUTP") = "ON" Then Return GeneratorVoltage() * Number("gain")
         Return If(Channel = 2, Number("decoder"), 0.000001)
     End Function
+
+    ''' <summary>
+    ''' Writes a mono 16-bit WAV file at 48 kHz.
+    ''' </summary>
+    Private Sub WriteWave(ByVal Name As String, ByVal Samples() As Short)
+        Using Writer As New BinaryWriter(File.Create(Name))
+            Writer.Write("RIFF".ToCharArray()) : Writer.Write(36 + 2 * Samples.Length) : Writer.Write("WAVEfmt ".ToCharArray())
+            Writer.Write(16) : Writer.Write(1S) : Writer.Write(1S) : Writer.Write(48000) : Writer.Write(96000) : Writer.Write(2S) : Writer.Write(16S)
+            Writer.Write("data".ToCharArray()) : Writer.Write(2 * Samples.Length)
+            For Each Sample As Short In Samples
+                Writer.Write(Sample)
+            Next
+        End Using
+    End Sub
 
     ''' <summary>
     ''' Takes the results of a measurement from the settings at its start.
