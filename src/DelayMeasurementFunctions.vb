@@ -565,6 +565,19 @@ Public Class DelayMeasurementFunctions
         End Get
     End Property
 
+    ''' <summary>
+    ''' True when the analyzer runs the macro: errors are then kept in ErrorMessage instead of
+    ''' being shown in a window.
+    ''' </summary>
+    Public Property RemoteControlled() As Boolean
+        Get
+            RemoteControlled = _RemoteControlled
+        End Get
+        Set(ByVal Value As Boolean)
+            _RemoteControlled = Value
+        End Set
+    End Property
+
 #End Region
 
 #Region "Public Procedures"
@@ -1014,7 +1027,7 @@ Public Class DelayMeasurementFunctions
             Dim DummyY As Double, DummyX As Double
 
             'Define maxmimum of raw data in 3 msec intervals
-            For DelayIteration = 0 To YValues.Length - 3
+            For DelayIteration = 0 To YValues.Length - 2
                 YValues(DelayIteration) = -1.0E+20
                 For SubIteration = 1 To AppCompressionFactor - 1
                     DummyY = Math.Abs(CrossCorrelation(AppCompressionFactor * DelayIteration + SubIteration))
@@ -1027,7 +1040,7 @@ Public Class DelayMeasurementFunctions
 
             ' The last display point takes the maximum of the remaining tail. Its time is
             ' computed from the group position rather than read from SimpleArray.
-            If CrossCorrelation.Length > AppCompressionFactor * (YValues.Length - 3) + AppCompressionFactor Then
+            If CrossCorrelation.Length > AppCompressionFactor * (YValues.Length - 2) + AppCompressionFactor Then
                 XValues(YValues.Length - 1) = (AppCompressionFactor * (YValues.Length - 0.5)) * _SpeedFactor / 48.0!
                 YValues(YValues.Length - 1) = Math.Abs(CrossCorrelation(AppCompressionFactor * (YValues.Length - 2)))
                 For SubIteration = AppCompressionFactor * (YValues.Length - 2) + 1 To CrossCorrelation.Length - 1

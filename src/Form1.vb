@@ -1540,6 +1540,7 @@ Public Class Form1
                     End If
                     WriteStatus(CompletionCode.Running)
                     Calib.RemoteControlled = True
+                    Delay.RemoteControlled = True
                     ' Inputs are cleared only after GetParameters has read them. Moved above
                     ' GetParameters, this would leave nothing to read.
                     ClearInBuffers()

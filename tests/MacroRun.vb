@@ -60,6 +60,27 @@ Public Class MacroRun
         Return Name
     End Function
 
+    ''' <summary>
+    ''' Makes a silent mono 16-bit WAV file at 48 kHz of that play time in the start folder.
+    ''' </summary>
+    Public Function MakeWave(ByVal Name As String, ByVal Seconds As Double) As String
+        Dim DataSize As Integer = 2 * CInt(48000 * Seconds)
+        Using Writer As New BinaryWriter(File.Create(Path.Combine(StartFolder, Name)))
+            Writer.Write("RIFF".ToCharArray()) : Writer.Write(36 + DataSize) : Writer.Write("WAVEfmt ".ToCharArray())
+            Writer.Write(16) : Writer.Write(1S) : Writer.Write(1S) : Writer.Write(48000) : Writer.Write(96000) : Writer.Write(2S) : Writer.Write(16S)
+            Writer.Write("data".ToCharArray()) : Writer.Write(DataSize) : Writer.Write(New Byte(DataSize - 1) {})
+        End Using
+        Return Name
+    End Function
+
+    ''' <summary>
+    ''' The files the macro wrote into a folder named in a buffer: names of the form Folder\File in
+    ''' the start folder.
+    ''' </summary>
+    Public Function FilesIn(ByVal Folder As String) As String()
+        Return Array.FindAll(Directory.GetFiles(StartFolder), Function(F) Path.GetFileName(F).StartsWith(Folder & ""))
+    End Function
+
     Public Function Lines(ByVal WorkFileName As String) As String()
         Return File.ReadAllLines(WorkFile(WorkFileName))
     End Function

@@ -5,7 +5,9 @@
 ' runs, 0), --gain (path gain from generator to analyzer, 0.5), --decoder (V the radio tester's
 ' speech decoder gives on analyzer channel 2 while the generator is off, 0.3), --score (the MOS
 ' the POLQA function gives, 4.2: the POLQA algorithm can't be had here, so the score is this
-' option's and only the degraded level is modelled).
+' option's and only the degraded level is modelled), --delay (ms from generator to analyzer, 100).
+' The traces of a played signal are a deterministic noise-like signal (AY) and its copy (BY),
+' delayed and scaled by the path gain.
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Net
@@ -15,7 +17,7 @@ Imports System.Threading
 Module StandIn
 
     Private ReadOnly Options As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
-        {"port", "5025"}, {"firmware", "3.4.0"}, {"runtime", "0"}, {"gain", "0.5"}, {"decoder", "0.3"}, {"score", "4.2"}}
+        {"port", "5025"}, {"firmware", "3.4.0"}, {"runtime", "0"}, {"gain", "0.5"}, {"decoder", "0.3"}, {"score", "4.2"}, {"delay", "100"}}
 
     ''' <summary>
     ''' Long forms of the header nodes the macro sends; the upper-case letters are the short form.
@@ -23,7 +25,8 @@ Module StandIn
     Private ReadOnly Mnemonics() As String = {"SYSTem", "MEMory", "STRing", "ERRor", "INITiate", "CONTinuous", "FORCe",
         "STATus", "OPERation", "CONDition", "MMEMory", "LOAD", "STATe", "ARBitrary", "SOURce", "VOLTage", "REFerence",
         "TOTal", "OUTPut", "CHANnel", "INPut", "SENSe", "FUNCtion", "APERture", "MODE", "DATA", "UFILter", "FNAMe", "FILTer",
-        "RANGe", "VALue", "PLAY", "SCALepktofs", "RESTart", "TIME", "GAIN", "NORMalize", "STORe", "DEGRaded"}
+        "RANGe", "VALue", "PLAY", "SCALepktofs", "RESTart", "TIME", "GAIN", "NORMalize", "STORe", "DEGRaded", "PASSb", "TRACe",
+        "WAVeform", "COUNt", "AY", "BY"}
 
     ''' <summary>
     ''' Headers (short form, without suffix numbers) that are accepted; a setting is stored under
@@ -33,7 +36,8 @@ Module StandIn
         "SYST:MEM:STR", "SYST:ERR", "INIT:CONT", "INIT:FORC", "STAT:OPER:COND", "MMEM:LOAD:STAT", "MMEM:LOAD:ARB",
         "SOUR:VOLT", "SOUR:VOLT:REF", "SOUR:VOLT:TOT", "OUTP", "OUTP:CHAN", "INP:CHAN", "SENS:FUNC", "SENS:FUNC:APER:MODE",
         "SENS:VOLT:APER", "SENS:DATA", "SENS:UFIL", "SENS:UFIL:FNAM", "SOUR:FILT", "INP:FILT", "SENS:VOLT:RANG:VAL",
-        "SOUR:PLAY:SCAL", "SOUR:PLAY:REST", "SOUR:PLAY:TIME", "SOUR:PLAY:MODE", "SENS:FUNC:GAIN", "SENS:FUNC:NORM", "MMEM:STOR:DEGR"}
+        "SOUR:PLAY:SCAL", "SOUR:PLAY:REST", "SOUR:PLAY:TIME", "SOUR:PLAY:MODE", "SENS:FUNC:GAIN", "SENS:FUNC:NORM", "MMEM:STOR:DEGR", "SOUR:FUNC", "SENS:UFIL:PASS",
+        "TRAC:WAV:LOAD:COUN:AY", "TRAC:WAV:LOAD:AY", "TRAC:WAV:LOAD:BY"}
 
     Private ReadOnly Lock As New Object
     Private ReadOnly Memory As New Dictionary(Of String, String)
@@ -207,6 +211,16 @@ Module StandIn
                     If Key = "SENS:DATA1" Then Return Options("score")
                     Return (20 * Math.Log10(Level(2)) + Val(Setting("SENS:FUNC:GAIN"))).ToString("0.000", Globalization.CultureInfo.InvariantCulture) & " DBV"
                 End If
+            Case "SOUR:FUNC"
+                If IsQuery Then Return If(Settings.ContainsKey("MMEM:LOAD:ARB"), "PLAY", "SIN")
+            Case "SOUR:PLAY:TIME"
+                Dim Wave As String = Nothing
+                Settings.TryGetValue("MMEM:LOAD:ARB", Wave)
+                Return PlayTime(Wave).ToString("0.000###", Globalization.CultureInfo.InvariantCulture)
+            Case "TRAC:WAV:LOAD:COUN:AY"
+                Return TraceLength.ToString()
+            Case "TRAC:WAV:LOAD:AY", "TRAC:WAV:LOAD:BY"
+                Return String.Join(",", Array.ConvertAll(Trace(Key.EndsWith("BY")), Function(V) V.ToString("0.######", Globalization.CultureInfo.InvariantCulture)))
             Case "MMEM:STOR:DEGR"
                 WriteWave(Unquote(Argument), New Short(4799) {})
                 Return Nothing
@@ -245,6 +259,55 @@ Module StandIn
     Private Function Level(ByVal Channel As Integer) As Double
         If Setting("OUTP") = "ON" Then Return GeneratorVoltage() * Number("gain")
         Return If(Channel = 2, Number("decoder"), 0.000001)
+    End Function
+
+    ''' <summary>
+    ''' Play time in s of a WAV file from its header; 0 for a file that is no WAV.
+    ''' </summary>
+    Private Function PlayTime(ByVal Name As String) As Double
+        Try
+            Using Reader As New BinaryReader(File.OpenRead(Name))
+                If New String(Reader.ReadChars(4)) <> "RIFF" Then Return 0
+                Reader.ReadBytes(8)
+                Dim BytesPerSecond As Integer = 0
+                Do
+                    Dim Chunk As New String(Reader.ReadChars(4)), Size As Integer = Reader.ReadInt32()
+                    If Chunk = "data" Then Return Size / BytesPerSecond
+                    Dim Body() As Byte = Reader.ReadBytes(Size)
+                    If Chunk = "fmt " Then BytesPerSecond = BitConverter.ToInt32(Body, 8)
+                Loop
+            End Using
+        Catch ex As Exception
+            Return 0
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Samples at 48 kHz in a waveform trace: the 49 ms before the analysis window and the longest
+    ''' window of 1450 ms.
+    ''' </summary>
+    Private Const TraceLength As Integer = 72000
+
+    ''' <summary>
+    ''' The reference trace (AY): white noise through a 1 ms moving average, the same on every
+    ''' call; or the degraded trace (BY): the reference delayed and scaled, with a little noise.
+    ''' </summary>
+    Private Function Trace(ByVal Degraded As Boolean) As Double()
+        Dim Delay As Integer = CInt(Number("delay") * 48), Width As Integer = 48
+        Dim Source As New Random(1), Noise As New Random(2)
+        Dim White(TraceLength + Delay + Width) As Double, Result(TraceLength - 1) As Double
+        For i As Integer = 0 To White.Length - 1
+            White(i) = Source.NextDouble() - 0.5
+        Next
+        For n As Integer = 0 To TraceLength - 1
+            Dim Start As Integer = If(Degraded, n, n + Delay), Sum As Double = 0
+            For j As Integer = Start To Start + Width - 1
+                Sum += White(j)
+            Next
+            Result(n) = Sum / Width
+            If Degraded Then Result(n) = Result(n) * Number("gain") + 0.002 * (Noise.NextDouble() - 0.5)
+        Next
+        Return Result
     End Function
 
     ''' <summary>
