@@ -1356,12 +1356,12 @@ Public Class DelayMeasurementFunctions
             Next
 
             If AmpArray.Length > MaxStep * (YValues.Length - 2) + MaxStep Then
-                XValues(YValues.Length - 1) = (MaxStep * (YValues.Length - 0.5)) * _SpeedFactor / 48.0!
+                XValues(YValues.Length - 1) = TimeArray(MaxStep * (YValues.Length - 2))
                 YValues(YValues.Length - 1) = Math.Abs(AmpArray(MaxStep * (YValues.Length - 2)))
                 For CorrelationInterval = MaxStep * (YValues.Length - 2) + 1 To AmpArray.Length - 1
                     DummyY = Math.Abs(AmpArray(CorrelationInterval))
                     If DummyY > YValues(YValues.Length - 1) Then
-                        YValues(YValues.Length - 1) = DummyY
+                        YValues(YValues.Length - 1) = DummyY : XValues(YValues.Length - 1) = TimeArray(CorrelationInterval)
                     End If
                 Next
             End If

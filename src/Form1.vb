@@ -106,7 +106,7 @@ Public Class Form1
 
     Private LoadBurstDelaySetupParameters() As Boolean = {False, False, True, True, False, False, False, True, False, False, _
                                                           False, False, True, True, False, False, False, False, False, False, _
-                                                          False, False, False, False, False, False, False, False, False, False, True, True}
+                                                          False, False, False, False, False, False, False, False, True, True, True, True}
 
     Private BurstDelayMeasurementParameters() As Boolean = {False, False, True, False, False, False, False, False, False, False, _
                                                             False, False, False, False, False, False, False, False, False, True, _

@@ -7,7 +7,8 @@
 ' the POLQA function gives, 4.2: the POLQA algorithm can't be had here, so the score is this
 ' option's and only the degraded level is modelled), --delay (ms from generator to analyzer, 100).
 ' The traces of a played signal are a deterministic noise-like signal (AY) and its copy (BY),
-' delayed and scaled by the path gain.
+' delayed and scaled by the path gain. A burst set-up (SOURce:ONTime) is measured as a level
+' waveform of 1 s at 1 ms a point: the burst at generator voltage x path gain from the delay on.
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Net
@@ -26,7 +27,8 @@ Module StandIn
         "STATus", "OPERation", "CONDition", "MMEMory", "LOAD", "STATe", "ARBitrary", "SOURce", "VOLTage", "REFerence",
         "TOTal", "OUTPut", "CHANnel", "INPut", "SENSe", "FUNCtion", "APERture", "MODE", "DATA", "UFILter", "FNAMe", "FILTer",
         "RANGe", "VALue", "PLAY", "SCALepktofs", "RESTart", "TIME", "GAIN", "NORMalize", "STORe", "DEGRaded", "PASSb", "TRACe",
-        "WAVeform", "COUNt", "AY", "BY"}
+        "WAVeform", "COUNt", "AY", "BY", "AX", "ONTime", "FREQuency", "DISPlay", "A", "YSOurce", "LIMUpper",
+        "DLISt", "LDList"}
 
     ''' <summary>
     ''' Headers (short form, without suffix numbers) that are accepted; a setting is stored under
@@ -37,13 +39,15 @@ Module StandIn
         "SOUR:VOLT", "SOUR:VOLT:REF", "SOUR:VOLT:TOT", "OUTP", "OUTP:CHAN", "INP:CHAN", "SENS:FUNC", "SENS:FUNC:APER:MODE",
         "SENS:VOLT:APER", "SENS:DATA", "SENS:UFIL", "SENS:UFIL:FNAM", "SOUR:FILT", "INP:FILT", "SENS:VOLT:RANG:VAL",
         "SOUR:PLAY:SCAL", "SOUR:PLAY:REST", "SOUR:PLAY:TIME", "SOUR:PLAY:MODE", "SENS:FUNC:GAIN", "SENS:FUNC:NORM", "MMEM:STOR:DEGR", "SOUR:FUNC", "SENS:UFIL:PASS",
-        "TRAC:WAV:LOAD:COUN:AY", "TRAC:WAV:LOAD:AY", "TRAC:WAV:LOAD:BY"}
+        "TRAC:WAV:LOAD:COUN:AY", "TRAC:WAV:LOAD:AY", "TRAC:WAV:LOAD:BY", "SOUR:ONT", "SOUR:FREQ", "DISP:WAV:A:YSO",
+        "DISP:WAV:A:REF:VAL", "DISP:WAV:A:LIMU:SOUR:VAL", "DISP:WAV:DLIS:FILT", "TRAC:WAV:LOAD:AX", "TRAC:WAV:LDL:AX"}
 
     Private ReadOnly Lock As New Object
     Private ReadOnly Memory As New Dictionary(Of String, String)
     Private ReadOnly Errors As New Queue(Of String)
     Private Settings As New Dictionary(Of String, String)
     Private MeasurementEnd As DateTime = DateTime.MinValue
+    Private Burst(999) As Double
 
     Sub Main(ByVal Args() As String)
         For i As Integer = 0 To Args.Length - 2 Step 2
@@ -219,7 +223,17 @@ Module StandIn
                 Return PlayTime(Wave).ToString("0.000###", Globalization.CultureInfo.InvariantCulture)
             Case "TRAC:WAV:LOAD:COUN:AY"
                 Return TraceLength.ToString()
+            Case "SOUR:ONT"
+                If IsQuery Then Return Val(Setting(Key)).ToString(Globalization.CultureInfo.InvariantCulture)
+            Case "TRAC:WAV:LOAD:AX", "TRAC:WAV:LDL:AX"
+                Dim Limit As Double = If(Key.Contains("LDL"), Val(Setting("DISP:WAV:A:LIMU:SOUR:VAL")), Double.MinValue)
+                Dim Times As New List(Of String)
+                For i As Integer = 0 To Burst.Length - 1
+                    If Burst(i) > Limit Then Times.Add((i / 1000).ToString(Globalization.CultureInfo.InvariantCulture))
+                Next
+                Return If(Times.Count > 0, String.Join(",", Times), "9.91E37")
             Case "TRAC:WAV:LOAD:AY", "TRAC:WAV:LOAD:BY"
+                If Settings.ContainsKey("SOUR:ONT") Then Return String.Join(",", Array.ConvertAll(Burst, Function(V) V.ToString(Globalization.CultureInfo.InvariantCulture)))
                 Return String.Join(",", Array.ConvertAll(Trace(Key.EndsWith("BY")), Function(V) V.ToString("0.######", Globalization.CultureInfo.InvariantCulture)))
             Case "MMEM:STOR:DEGR"
                 WriteWave(Unquote(Argument), New Short(4799) {})
@@ -328,6 +342,12 @@ Module StandIn
     ''' Takes the results of a measurement from the settings at its start.
     ''' </summary>
     Private Sub Measure()
+        If Not Settings.ContainsKey("SOUR:ONT") Then Return
+        Dim Level As Double = If(Setting("OUTP") = "ON", GeneratorVoltage() * Number("gain"), 0)
+        Dim Start As Integer = CInt(Number("delay")), OnTime As Integer = CInt(Val(Setting("SOUR:ONT")))
+        For i As Integer = 0 To Burst.Length - 1
+            Burst(i) = If(i >= Start And i < Start + OnTime, Level, 0) + 0.0001
+        Next
     End Sub
 
 End Module
