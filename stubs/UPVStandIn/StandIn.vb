@@ -5,7 +5,8 @@
 ' runs, 0), --gain (path gain from generator to analyzer, 0.5), --decoder (V the radio tester's
 ' speech decoder gives on analyzer channel 2 while the generator is off, 0.3), --score (the MOS
 ' the POLQA function gives, 4.2: the POLQA algorithm can't be had here, so the score is this
-' option's and only the degraded level is modelled), --delay (ms from generator to analyzer, 100).
+' option's and only the degraded level is modelled), --delay (ms from generator to analyzer, 100;
+' a list such as 100,120,180 gives one delay a measurement in turn).
 ' The traces of a played signal are a deterministic noise-like signal (AY) and its copy (BY),
 ' delayed and scaled by the path gain. A burst set-up (SOURce:ONTime) is measured as a level
 ' waveform of 1 s at 1 ms a point: the burst at generator voltage x path gain from the delay on.
@@ -28,7 +29,8 @@ Module StandIn
         "TOTal", "OUTPut", "CHANnel", "INPut", "SENSe", "FUNCtion", "APERture", "MODE", "DATA", "UFILter", "FNAMe", "FILTer",
         "RANGe", "VALue", "PLAY", "SCALepktofs", "RESTart", "TIME", "GAIN", "NORMalize", "STORe", "DEGRaded", "PASSb", "TRACe",
         "WAVeform", "COUNt", "AY", "BY", "AX", "ONTime", "FREQuency", "DISPlay", "A", "YSOurce", "LIMUpper",
-        "DLISt", "LDList"}
+        "DLISt", "LDList", "SWEep", "B", "X", "UNIT", "AUTO", "USER", "LABel", "SCALing", "HCOPy",
+        "DESTination", "GSIZe", "PROFile", "CLIPboard"}
 
     ''' <summary>
     ''' Headers (short form, without suffix numbers) that are accepted; a setting is stored under
@@ -40,7 +42,10 @@ Module StandIn
         "SENS:VOLT:APER", "SENS:DATA", "SENS:UFIL", "SENS:UFIL:FNAM", "SOUR:FILT", "INP:FILT", "SENS:VOLT:RANG:VAL",
         "SOUR:PLAY:SCAL", "SOUR:PLAY:REST", "SOUR:PLAY:TIME", "SOUR:PLAY:MODE", "SENS:FUNC:GAIN", "SENS:FUNC:NORM", "MMEM:STOR:DEGR", "SOUR:FUNC", "SENS:UFIL:PASS",
         "TRAC:WAV:LOAD:COUN:AY", "TRAC:WAV:LOAD:AY", "TRAC:WAV:LOAD:BY", "SOUR:ONT", "SOUR:FREQ", "DISP:WAV:A:YSO",
-        "DISP:WAV:A:REF:VAL", "DISP:WAV:A:LIMU:SOUR:VAL", "DISP:WAV:DLIS:FILT", "TRAC:WAV:LOAD:AX", "TRAC:WAV:LDL:AX"}
+        "DISP:WAV:A:REF:VAL", "DISP:WAV:A:LIMU:SOUR:VAL", "DISP:WAV:DLIS:FILT", "TRAC:WAV:LOAD:AX", "TRAC:WAV:LDL:AX",
+        "DISP:SWE:B:YSO", "DISP:SWE:X:SOUR", "DISP:SWE:A:UNIT:AUTO", "DISP:SWE:A:UNIT:USER", "DISP:SWE:A:LAB:AUTO",
+        "DISP:SWE:A:LAB:USER", "DISP:SWE:X:UNIT:AUTO", "DISP:SWE:X:UNIT:USER", "DISP:SWE:X:LAB:AUTO", "DISP:SWE:X:LAB:USER",
+        "DISP:SWE:X:SCAL", "HCOP:SOUR", "HCOP:DEST", "HCOP:GSIZ", "SYST:PROF:CLIP"}
 
     Private ReadOnly Lock As New Object
     Private ReadOnly Memory As New Dictionary(Of String, String)
@@ -48,6 +53,8 @@ Module StandIn
     Private Settings As New Dictionary(Of String, String)
     Private MeasurementEnd As DateTime = DateTime.MinValue
     Private Burst(999) As Double
+    Private Measurements As Integer = 0
+    Private Delay As Double
 
     Sub Main(ByVal Args() As String)
         For i As Integer = 0 To Args.Length - 2 Step 2
@@ -307,14 +314,14 @@ Module StandIn
     ''' call; or the degraded trace (BY): the reference delayed and scaled, with a little noise.
     ''' </summary>
     Private Function Trace(ByVal Degraded As Boolean) As Double()
-        Dim Delay As Integer = CInt(Number("delay") * 48), Width As Integer = 48
+        Dim Shift As Integer = CInt(Delay * 48), Width As Integer = 48
         Dim Source As New Random(1), Noise As New Random(2)
-        Dim White(TraceLength + Delay + Width) As Double, Result(TraceLength - 1) As Double
+        Dim White(TraceLength + Shift + Width) As Double, Result(TraceLength - 1) As Double
         For i As Integer = 0 To White.Length - 1
             White(i) = Source.NextDouble() - 0.5
         Next
         For n As Integer = 0 To TraceLength - 1
-            Dim Start As Integer = If(Degraded, n, n + Delay), Sum As Double = 0
+            Dim Start As Integer = If(Degraded, n, n + Shift), Sum As Double = 0
             For j As Integer = Start To Start + Width - 1
                 Sum += White(j)
             Next
@@ -342,9 +349,12 @@ Module StandIn
     ''' Takes the results of a measurement from the settings at its start.
     ''' </summary>
     Private Sub Measure()
+        Dim Delays() As String = Options("delay").Split(","c)
+        Delay = Val(Delays(Measurements Mod Delays.Length))
+        Measurements += 1
         If Not Settings.ContainsKey("SOUR:ONT") Then Return
         Dim Level As Double = If(Setting("OUTP") = "ON", GeneratorVoltage() * Number("gain"), 0)
-        Dim Start As Integer = CInt(Number("delay")), OnTime As Integer = CInt(Val(Setting("SOUR:ONT")))
+        Dim Start As Integer = CInt(Delay), OnTime As Integer = CInt(Val(Setting("SOUR:ONT")))
         For i As Integer = 0 To Burst.Length - 1
             Burst(i) = If(i >= Start And i < Start + OnTime, Level, 0) + 0.0001
         Next
