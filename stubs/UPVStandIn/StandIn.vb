@@ -199,6 +199,7 @@ Module StandIn
                     Return "empty"
                 End If
                 Memory(Key) = Unquote(Argument)
+                Return Nothing
             Case "INIT:CONT"
                 MeasurementEnd = DateTime.Now.AddMilliseconds(CDbl(Options("runtime")))
                 Measure()
