@@ -72,12 +72,19 @@ Module StandIn
                                        Loop
                                    End Sub)
         Acceptor.Start()
-        Dim Line As String = Console.ReadLine()
+        Answer(Console.In, Console.Out)
+    End Sub
+
+    ''' <summary>
+    ''' Runs each line read and writes its replies, until the reader ends.
+    ''' </summary>
+    Private Sub Answer(ByVal Reader As TextReader, ByVal Writer As TextWriter)
+        Dim Line As String = Reader.ReadLine()
         Do While Line IsNot Nothing
             For Each Reply As String In Execute(Line)
-                Console.WriteLine(Reply)
+                Writer.WriteLine(Reply)
             Next
-            Line = Console.ReadLine()
+            Line = Reader.ReadLine()
         Loop
     End Sub
 
@@ -86,13 +93,7 @@ Module StandIn
             Dim Reader As New StreamReader(Client.GetStream())
             Dim Writer As New StreamWriter(Client.GetStream()) With {.NewLine = vbLf, .AutoFlush = True}
             Try
-                Dim Line As String = Reader.ReadLine()
-                Do While Line IsNot Nothing
-                    For Each Reply As String In Execute(Line)
-                        Writer.WriteLine(Reply)
-                    Next
-                    Line = Reader.ReadLine()
-                Loop
+                Answer(Reader, Writer)
             Catch ex As IOException
             End Try
         End Using
