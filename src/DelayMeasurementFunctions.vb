@@ -425,7 +425,7 @@ Public Class DelayMeasurementFunctions
             Next
         Next
 
-        Result.XArray(OutputLength - 1) = YValues(XValues.Length - 1)
+        Result.XArray(OutputLength - 1) = XValues(XValues.Length - 1)
         Result.YArray(OutputLength - 1) = YValues((OutputLength - 1) * CompressionFactor)
         'If array length is not a multiple of 'CompressionFactor' additional elements don't fit in the last full set
         If Result.YArray.Length - 1 > (OutputLength - 1) * CompressionFactor Then
@@ -1088,10 +1088,11 @@ Public Class DelayMeasurementFunctions
             Return True
 
         Catch Ex As Exception
+            _ErrorMessage = "Exception in DelayMeasurement"
         End Try
 
-        ' An exception ends here with False and leaves _ErrorMessage as it was. The progress
-        ' window stays open if this call showed it.
+        ' An exception ends here with False. The progress window stays open if this call showed
+        ' it.
         Return False
 
     End Function
@@ -1309,7 +1310,7 @@ Public Class DelayMeasurementFunctions
                         ArrayError = True
                     End If
                 End If
-                If PointsArray.Length > 1.2 * TotalTime Or (PointsArray(PointsArray.Length - 1) - PointsArray(0)) > (TotalTime + 0.005) Then
+                If PointsArray.Length > 1.2 * TotalTime Or (PointsArray(PointsArray.Length - 1) - PointsArray(0)) > (TotalTime / 1000.0 + 0.005) Then
                     If Not SecondCall Then
                         MinAmplitude = 2 * MinAmplitude
                         FirstCall = True
@@ -1367,7 +1368,7 @@ Public Class DelayMeasurementFunctions
             End If
 
             ' The delay is the time of the first trace point above the final threshold.
-            If PointsArray.Length >= 0.8 * TotalTime And (PointsArray(PointsArray.Length - 1) - PointsArray(0)) < (TotalTime + 0.005) And Not ArrayError Then
+            If PointsArray.Length >= 0.8 * TotalTime And (PointsArray(PointsArray.Length - 1) - PointsArray(0)) < (TotalTime / 1000.0 + 0.005) And Not ArrayError Then
                 DelayResult = Val(PointsArray(0))
                 Result = True
             Else

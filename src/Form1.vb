@@ -876,6 +876,7 @@ Public Class Form1
                             Properly = False
                         End If
                     Else
+                        FileName = String.Empty
                         MobileInCalValue = LoadCalFile(WorkingDir & "\mobile_in.ccl", "mobile_in", FileName)
                         If Not (MobileInCalValue < NaN) Then
                             WriteErrorInfo("no mobile input calibration value found")
@@ -1184,10 +1185,10 @@ Public Class Form1
             ' An empty DegradedDirectory (buffer 19 was "empty") skips the curve file; the results
             ' still go to buffers 105 and 106.
             If DegradedDirectory <> String.Empty Then
-                ' "hh" is the 12-hour clock, so runs at 02:05:09 and 14:05:09 on the same day get
+                ' "HH" is the 24-hour clock, so only a run in the same second as an earlier one gets
                 ' the same name, and the earlier file is deleted first. Each line is X, a tab,
                 ' then Y with six decimals. YValues must be at least as long as XValues.
-                FileName = DegradedDirectory & "\" & StartTime.ToString("yyMMdd-hhmmss") & ".txt"
+                FileName = DegradedDirectory & "\" & StartTime.ToString("yyMMdd-HHmmss") & ".txt"
                 If File.Exists(FileName) Then
                     File.Delete(FileName)
                 End If
@@ -1219,7 +1220,7 @@ Public Class Form1
 
             If DegradedDirectory <> String.Empty Then
                 ' Same naming and layout as in WriteDelayResults; only buffer 105 is written here.
-                FileName = DegradedDirectory & "\" & StartTime.ToString("yyMMdd-hhmmss") & ".txt"
+                FileName = DegradedDirectory & "\" & StartTime.ToString("yyMMdd-HHmmss") & ".txt"
                 If File.Exists(FileName) Then
                     File.Delete(FileName)
                 End If
@@ -1387,12 +1388,12 @@ Public Class Form1
                     Else
                         AppendTrace("Calibration file does not match the type of calibration value.")
                         WriteErrorInfo("Calibration file does not match the type of calibration value.")
-                        WriteStatus("Calibration file does not match the type of calibration value.")
+                        WriteStatus(CompletionCode.Aborted)
                     End If
                 Else
                     AppendTrace("Calibration file invalid.")
                     WriteErrorInfo("Calibration file invalid.")
-                    WriteStatus("Calibration file invalid.")
+                    WriteStatus(CompletionCode.Aborted)
                 End If
 
                 FileClose(4)
@@ -1518,6 +1519,7 @@ Public Class Form1
             ProgramFileDirectory = ApplicationFolder() & "\Files"
             If Not CheckWorkingDir() Then
                 Close()
+                Exit Sub
             End If
 
             WriteDebugLog("Trying to open UPV connection")
@@ -1721,15 +1723,23 @@ Public Class Form1
                             ' the filter name; channel 2 stores them as encoder or decoder without
                             ' one.
                             If CalResult.AValue < NaN And CalResult.BValue < NaN Then
+                                Dim Stored As Boolean
                                 If GenChannel = 1 Then
-                                    StoreCalFile(WorkingDir & "\mobile_in.ccl", CalResult.AValue, "mobile_in", GenFilterFile)
+                                    Stored = StoreCalFile(WorkingDir & "\mobile_in.ccl", CalResult.AValue, "mobile_in", GenFilterFile)
                                 Else
-                                    StoreCalFile(WorkingDir & "\encoder.ccl", CalResult.AValue, "encoder")
+                                    Stored = StoreCalFile(WorkingDir & "\encoder.ccl", CalResult.AValue, "encoder")
                                 End If
                                 If AnaChannel = 1 Then
-                                    StoreCalFile(WorkingDir & "\mobile_out.ccl", CalResult.BValue, "mobile_out", AnaFilterFile)
+                                    Stored = Stored And StoreCalFile(WorkingDir & "\mobile_out.ccl", CalResult.BValue, "mobile_out", AnaFilterFile)
                                 Else
-                                    StoreCalFile(WorkingDir & "\decoder.ccl", CalResult.BValue, "decoder")
+                                    Stored = Stored And StoreCalFile(WorkingDir & "\decoder.ccl", CalResult.BValue, "decoder")
+                                End If
+                                If Not Stored Then
+                                    WriteStatus(CompletionCode.ErrorOccurred)
+                                    AppendTrace("Storing of calibration file failed")
+                                    WriteErrorInfo("Storing of calibration file failed")
+                                    Close()
+                                    Exit Sub
                                 End If
                                 If Not WriteResultValues(CalResult.AValue, CalResult.BValue) Then
                                     WriteStatus(CompletionCode.ErrorOccurred)
@@ -1755,15 +1765,23 @@ Public Class Form1
                         Case "in/out speech calibration"
                             Dim CalResult As ValuePair = Calib.InOutSpeechCal(SetupFile, GenChannel, AnaChannel, GenFilterFile, AnaFilterFile)
                             If CalResult.AValue < NaN And CalResult.BValue < NaN Then
+                                Dim Stored As Boolean
                                 If GenChannel = 1 Then
-                                    StoreCalFile(WorkingDir & "\mobile_in.ccl", CalResult.AValue, "mobile_in", GenFilterFile)
+                                    Stored = StoreCalFile(WorkingDir & "\mobile_in.ccl", CalResult.AValue, "mobile_in", GenFilterFile)
                                 Else
-                                    StoreCalFile(WorkingDir & "\encoder.ccl", CalResult.AValue, "encoder")
+                                    Stored = StoreCalFile(WorkingDir & "\encoder.ccl", CalResult.AValue, "encoder")
                                 End If
                                 If AnaChannel = 1 Then
-                                    StoreCalFile(WorkingDir & "\mobile_out.ccl", CalResult.BValue, "mobile_out", AnaFilterFile)
+                                    Stored = Stored And StoreCalFile(WorkingDir & "\mobile_out.ccl", CalResult.BValue, "mobile_out", AnaFilterFile)
                                 Else
-                                    StoreCalFile(WorkingDir & "\decoder.ccl", CalResult.BValue, "decoder")
+                                    Stored = Stored And StoreCalFile(WorkingDir & "\decoder.ccl", CalResult.BValue, "decoder")
+                                End If
+                                If Not Stored Then
+                                    WriteStatus(CompletionCode.ErrorOccurred)
+                                    AppendTrace("Storing of calibration file failed")
+                                    WriteErrorInfo("Storing of calibration file failed")
+                                    Close()
+                                    Exit Sub
                                 End If
 
                                 If Not WriteResultValues(CalResult.AValue, CalResult.BValue) Then
@@ -2192,9 +2210,10 @@ Public Class Form1
         ' The flag is set before the measurement is broken, so a routine returning from the break
         ' finds TimeoutOccurred set and the caller reports Timeout rather than an error.
         TimeoutOccurred = True
-        ' Only these two commands stop through Delay. Every other command, the burst commands
-        ' included, stops through Calib.
-        If CalCommand = "load delay setup" Or CalCommand = "delay measurement" Then
+        ' The delay and burst delay commands stop through Delay; every other command stops
+        ' through Calib.
+        If CalCommand = "load delay setup" Or CalCommand = "delay measurement" Or _
+            CalCommand = "load burst delay setup" Or CalCommand = "burst delay measurement" Then
             Delay.BreakMeasurement()
         Else
             Calib.BreakMeasurement()

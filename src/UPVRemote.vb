@@ -108,7 +108,8 @@ Public Class UPVRemote
   End Sub
 
   ''' <summary>
-  ''' Reads queue entries until one starts with "0". There is no count or time limit.
+  ''' Reads queue entries until one starts with "0"; an empty reply is asked again. There is no
+  ''' count or time limit.
   ''' </summary>
   Public Shared Sub ClearErrorQueue()
     Dim Answer As String 'UPV Error answer
@@ -118,7 +119,7 @@ Public Class UPVRemote
       UPV.Write("SYST:ERR?") 'Query error state
 
       Answer = UPV.Read() 'Read error string
-    Loop Until Answer.Substring(0, 1) = "0"
+    Loop Until Answer.StartsWith("0")
   End Sub
 
   ''' <summary>
@@ -191,14 +192,15 @@ Public Class UPVRemote
     Loop Until ((Val(MeasStatus) And 24) = 0 And (LastState And 24) = 0) Or _EndSweep = True
 
     UPV.Write("Syst:Err?") 'Query error state
-    ' There is no deadline here; the loop ends only on a non-empty reply.
+    ' Waits for a reply up to _UPVTimeout + 1000 ms, as UPVCommand2 does; none is an error.
+    Dim WaitTime As Long = System.Environment.TickCount + _UPVTimeout + 1000
     Do
       CommandErrorString = UPV.Read() 'Read error string
       If CommandErrorString = String.Empty Then
         If _DebugLog Then WriteDebugLog("Empty answer string received: ")
         If _DebugLog Then WriteLineDebugLog(UPV.ErrorString)
       End If
-    Loop Until CommandErrorString <> String.Empty
+    Loop Until CommandErrorString <> String.Empty Or System.Environment.TickCount > WaitTime
     If _DebugLog Then WriteLineDebugLog("ERR = " & CommandErrorString)
 
     ' Only a leading "0" counts as success here, unlike UPVCommand2.
@@ -233,13 +235,14 @@ Public Class UPVRemote
     Loop Until ((Val(MeasStatus) And 24) = 0 And (LastState And 24) = 0) Or _EndSweep = True
 
     UPV.Write("Syst:Err?") 'Query error state
+    Dim WaitTime As Long = System.Environment.TickCount + _UPVTimeout + 1000
     Do
       CommandErrorString = UPV.Read() 'Read error string
       If CommandErrorString = String.Empty Then
         If _DebugLog Then WriteDebugLog("Empty answer string received: ")
         If _DebugLog Then WriteLineDebugLog(UPV.ErrorString)
       End If
-    Loop Until CommandErrorString <> String.Empty
+    Loop Until CommandErrorString <> String.Empty Or System.Environment.TickCount > WaitTime
     If _DebugLog Then WriteLineDebugLog("ERR = " & CommandErrorString)
 
     If CommandErrorString.StartsWith("0") = False Then

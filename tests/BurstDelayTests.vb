@@ -49,6 +49,24 @@ Public Class BurstDelayTests
     End Sub
 
     <Fact>
+    Public Sub ClickOutsideTheBurstRaisesTheThreshold()
+        Using Run As New MacroRun("--click", "900")
+            Assert.Equal("completed", LoadBurstSetup(Run))
+            Assert.Equal("completed", Run.Run("burst delay measurement", 2, "20000"))
+            Assert.Equal(0.1, Val(Run.Buffer(105)), 6)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TimeoutBreaksTheBurstMeasurement()
+        Using Run As New MacroRun("--runtime", "3000")
+            Assert.Equal("completed", LoadBurstSetup(Run))
+            Assert.Equal("timeout", Run.Run("burst delay measurement", 2, "1000"))
+            Assert.Equal("timeout", Run.Buffer(104))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TooWeakBurstIsNoSignal()
         Using Run As New MacroRun()
             Assert.Equal("completed", LoadBurstSetup(Run, 7, "-80"))

@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Xunit
 
 ''' <summary>
@@ -53,6 +54,11 @@ Public Class CalibrationTests
             Assert.Equal(".5", Run.Lines(GeneratorFile)(2))
             Assert.Equal(".25", Run.Lines(AnalyzerFile)(2))
             Assert.Equal("CH" & Channel, Run.Query("OUTP:CHAN?"))
+
+            File.Delete(Run.WorkFile(GeneratorFile))
+            Directory.CreateDirectory(Run.WorkFile(GeneratorFile))
+            Assert.Equal("error occured", Run.Run(Command, 3, "cal.set", 12, Channel, 13, Channel))
+            Assert.Equal("Storing of calibration file failed", Run.Buffer(104))
         End Using
     End Sub
 

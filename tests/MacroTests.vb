@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Xunit
 
 ''' <summary>
@@ -22,6 +23,16 @@ Public Class MacroTests
         Using Run As New MacroRun()
             Assert.Equal("aborted", Run.Run("tune piano"))
             Assert.Equal("parameters insufficient", Run.Buffer(104))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MalformedVersionFileStopsBeforeTheCommand()
+        Using Run As New MacroRun()
+            Directory.CreateDirectory(Path.Combine(Run.StartFolder, "D:\UPV\POLQA_CAL"))
+            File.WriteAllText(Run.WorkFile("version.inf"), "1.5")
+            Assert.Equal("empty", Run.Run("can average POLQA"))
+            Assert.Equal("can average POLQA", Run.Buffer(1))
         End Using
     End Sub
 

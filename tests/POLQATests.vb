@@ -45,6 +45,16 @@ Public Class POLQATests
     End Sub
 
     <Fact>
+    Public Sub LoadSetupOnChannelOneTakesAMobileInputCalibrationWithoutFilter()
+        Using Run As New MacroRun()
+            File.WriteAllLines(Run.WorkFile("mobile_out.ccl"), {"UPV_1GA50_CAL", "mobile_out", ".4", Run.MakeFile("downlink.flt")})
+            File.WriteAllLines(Run.WorkFile("mobile_in.ccl"), {"UPV_1GA50_CAL", "mobile_in", ".7"})
+            Assert.Equal("completed", Run.Run("load setup", 3, Run.MakeFile("polqa.set"), 6, "downlink.flt", 7, "0", 8, "false", 12, 1, 13, 1))
+            Assert.Equal("0.700000 V", Run.Query("SOUR:VOLT:REF?"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RunSingleWritesScoreRowAndDegradedFile()
         Using Run As New MacroRun("--score", "3.75")
             Assert.Equal("completed", LoadSetup(Run))

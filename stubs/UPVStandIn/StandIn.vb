@@ -9,7 +9,8 @@
 ' a list such as 100,120,180 gives one delay a measurement in turn).
 ' The traces of a played signal are a deterministic noise-like signal (AY) and its copy (BY),
 ' delayed and scaled by the path gain. A burst set-up (SOURce:ONTime) is measured as a level
-' waveform of 1 s at 1 ms a point: the burst at generator voltage x path gain from the delay on.
+' waveform of 1 s at 1 ms a point: the burst at generator voltage x path gain from the delay on;
+' --click (ms) adds one point at half the burst's level there, as a click on the line would.
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Net
@@ -360,6 +361,7 @@ Module StandIn
         For i As Integer = 0 To Burst.Length - 1
             Burst(i) = If(i >= Start And i < Start + OnTime, Level, 0) + 0.0001
         Next
+        If Options.ContainsKey("click") Then Burst(CInt(Options("click"))) += Level / 2
     End Sub
 
 End Module
