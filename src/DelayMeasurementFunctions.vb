@@ -601,7 +601,6 @@ Public Class DelayMeasurementFunctions
                     If System.IO.File.Exists(SignalFile) Then
                         UPVCommand("MMEMory:LOAD:ARBitrary '" & SignalFile & "'")
                         If _BreakMeasurement Then EndMeasuring() : Return False
-                        If _BreakMeasurement Then EndMeasuring() : Return False
                         MeasureBox.MeasurementText = "Delay"
                         MeasureBox.SignalText = SignalFile
                     Else
@@ -756,7 +755,6 @@ Public Class DelayMeasurementFunctions
                 'Load signal file for measurement
                 If System.IO.File.Exists(SignalFile) Then
                     UPVCommand("MMEMory:LOAD:ARBitrary '" & SignalFile & "'")
-                    If _BreakMeasurement Then EndMeasuring() : Return False
                     If _BreakMeasurement Then EndMeasuring() : Return False
                     MeasureBox.MeasurementText = "Delay"
                     MeasureBox.SignalText = SignalFile
@@ -922,7 +920,7 @@ Public Class DelayMeasurementFunctions
         Dim CorrelationInterval As Double
         ' Lag count is CorrLength / SpeedFactor and the analysed span is AnaLength × 48
         ' samples, e.g. 32768 / 2 = 16384 lags over 725 × 48 = 34800 samples.
-        Dim Correlator As New FastCorrelator(CorrLength / _SpeedFactor, System.Convert.ToInt32(AnaLength * 48), Bidirectional)
+        Dim Correlator As New FastCorrelator(CorrLength / _SpeedFactor, AnaLength * 48, Bidirectional)
         Dim PreviousError As Boolean = True
 
         Try
@@ -976,7 +974,7 @@ Public Class DelayMeasurementFunctions
 
             'Define interval for detailed correlation
             Dim CorrelationStart As Integer = System.Convert.ToInt32(_StartDelay * 48)
-            Dim CorrelationStop As Integer = CorrelationStart + System.Convert.ToInt32(AnaLength * 48)
+            Dim CorrelationStop As Integer = CorrelationStart + AnaLength * 48
             If CorrelationStop > XArry.Length - 1 Then CorrelationStop = XArry.Length - 1
 
             ' Only every SpeedFactor-th sample pair is fed. E.g. StartDelay 49, AnaLength 725
@@ -995,7 +993,7 @@ Public Class DelayMeasurementFunctions
 
             ' The -0.001 makes an exact half round down, e.g. CorrLength 3 gives 1 rather than
             ' 2. For an even length such as 32768 it gives 16384.
-            If Bidirectional Then CorrelationInterval = CInt(Math.Round(0.5 * CorrLength - 0.001))
+            If Bidirectional Then CorrelationInterval = Math.Round(0.5 * CorrLength - 0.001)
 
             For DelayIteration = 0 To PointCount - 1
                 If Bidirectional Then
@@ -1105,7 +1103,7 @@ Public Class DelayMeasurementFunctions
 
         Dim Delayiteration As Integer, SubIteration As Integer
         Dim CorrelationInterval As Double
-        Dim Correlator As New FastCorrelator(CorrLength / _SpeedFactor, System.Convert.ToInt32(AnaLength * 48), Bidirectional, CalcLength)
+        Dim Correlator As New FastCorrelator(CorrLength / _SpeedFactor, AnaLength * 48, Bidirectional, CalcLength)
         Dim PreviousError As Boolean = True
 
         Try
@@ -1148,7 +1146,7 @@ Public Class DelayMeasurementFunctions
 
             'Define interval for detailed correlation
             Dim CorrelationStart As Integer = System.Convert.ToInt32(_StartDelay * 48)
-            Dim CorrelationStop As Integer = CorrelationStart + System.Convert.ToInt32(AnaLength * 48)
+            Dim CorrelationStop As Integer = CorrelationStart + AnaLength * 48
             If CorrelationStop > XArry.Length - 1 Then CorrelationStop = XArry.Length - 1
 
             For Delayiteration = CorrelationStart To CorrelationStop Step _SpeedFactor
@@ -1162,7 +1160,7 @@ Public Class DelayMeasurementFunctions
 
             Dim SimpleArray(PointCount - 1) As Single
 
-            If Bidirectional Then CorrelationInterval = CInt(Math.Round(0.5 * CorrLength - 0.001))
+            If Bidirectional Then CorrelationInterval = Math.Round(0.5 * CorrLength - 0.001)
 
             For Delayiteration = 0 To PointCount - 1
                 If Bidirectional Then
@@ -1425,13 +1423,13 @@ Public Class DelayMeasurementFunctions
                 If _BreakMeasurement Then EndMeasuring() : Return False
                 Dim RawSetup As String = TestText.Substring(TestText.LastIndexOf("\"c) + 1)
 
-                Dim SetupName As String = RawSetup.TrimEnd(("'"c))
+                Dim SetupName As String = RawSetup.TrimEnd("'"c)
                 ' The forward-slash pass runs only when the backslash pass removed nothing at
                 ' all, that is, the reply had neither a backslash nor a trailing quote. With
                 ' no backslash, LastIndexOf gives -1 and Substring(0) keeps the whole reply.
                 If SetupName.Length = TestText.Length Then
                     RawSetup = TestText.Substring(TestText.LastIndexOf("/"c) + 1)
-                    SetupName = RawSetup.TrimEnd(("'"c))
+                    SetupName = RawSetup.TrimEnd("'"c)
                 End If
 
                 ' Any other file name keeps the values set at the declaration, 32768 and 725,
@@ -1444,7 +1442,6 @@ Public Class DelayMeasurementFunctions
                         CorrelationInterval = 65536
                         CorrelationDelay = 1450
                 End Select
-                Dim AnalysisTime As Integer = Math.Round(48 * CorrelationDelay / 250)
 
                 ' NewRows is sized up front. On an early return, the entries for unfinished
                 ' iterations stay Nothing, which Statistics cannot read.
@@ -1599,11 +1596,11 @@ Public Class DelayMeasurementFunctions
                 If _BreakMeasurement Then EndMeasuring() : Return False
                 Dim RawSetup As String = TestText.Substring(TestText.LastIndexOf("\"c) + 1)
 
-                Dim SetupName As String = RawSetup.TrimEnd(("'"c))
+                Dim SetupName As String = RawSetup.TrimEnd("'"c)
 
                 If SetupName.Length = TestText.Length Then
                     RawSetup = TestText.Substring(TestText.LastIndexOf("/"c) + 1)
-                    SetupName = RawSetup.TrimEnd(("'"c))
+                    SetupName = RawSetup.TrimEnd("'"c)
                 End If
 
                 Select Case SetupName
@@ -1614,7 +1611,6 @@ Public Class DelayMeasurementFunctions
                         CorrelationInterval = 65536
                         CorrelationDelay = 1450
                 End Select
-                Dim AnalysisTime As Integer = Math.Round(48 * CorrelationDelay / 250)
 
                 ReDim NewRows(Count - 1)
 

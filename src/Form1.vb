@@ -276,7 +276,6 @@ Public Class Form1
         Try
             Dim NewDirectory As String
             Dim FileEntry As String
-            Dim FileName As String
             Dim FileFields() As String
 
             If Not Directory.Exists(WorkingDir) Then
@@ -435,7 +434,6 @@ Public Class Form1
     Private Function GetParameters() As Boolean
         Try
             Dim Properly As Boolean = True
-            Dim CommandString As String
             Dim ReturnValue As String
             Dim FileName As String
             ReturnValue = ReadBuffer(1)
@@ -1142,7 +1140,7 @@ Public Class Form1
                         ' Row columns 1 to 20 go to buffers 107 to 126. DBNull columns are skipped
                         ' and leave their buffer as it was cleared at start. Column 6 is also
                         ' copied to buffer 105.
-                        If Not WriteBuffer(CByte(106 + i), ResultsRow.Item(i).ToString) Then
+                        If Not WriteBuffer(106 + i, ResultsRow.Item(i).ToString) Then
                             WriteErrorInfo("writing of results to buffer " & (106 + i).ToString & " failed")
                             AppendTrace("writing of results to buffer " & (106 + i).ToString & " failed")
                             Result = False

@@ -59,7 +59,6 @@ Public Class UPVRemote
   End Sub
 
   Public Shared Function InitiateUpx(ByVal Input As String) As Boolean
-    Dim Str As String = String.Empty
     Dim Count As Integer
     Dim Buf As String
     Dim Initialized As Boolean = False
