@@ -104,66 +104,66 @@ Public Class DelayMeasurementFunctions
     ''' </summary>
     Private Function AbsoluteMaxima(ByVal XArray() As Single, ByVal YArray() As Single, ByVal Interval As Integer, ByVal Length As Integer) As Curve
 
-        Dim Index1 As Integer, Index23 As Integer, Index4 As Integer, Search1 As Integer, Search2 As Boolean
+        Dim Candidate As Integer, WindowStart As Integer, WindowEnd As Integer, Index As Integer, IsMaximum As Boolean
         Dim LastMaximum As Integer
-        Dim AnalysisInterval As New Curve
-        AnalysisInterval.XArray = New Double(0) {}
-        AnalysisInterval.YArray = New Double(0) {}
+        Dim Maxima As New Curve
+        Maxima.XArray = New Double(0) {}
+        Maxima.YArray = New Double(0) {}
 
         If Length > 0 Then
             'Prepare result field
-            AnalysisInterval.XArray = New Double(Length - 1) {}
-            AnalysisInterval.YArray = New Double(Length - 1) {}
+            Maxima.XArray = New Double(Length - 1) {}
+            Maxima.YArray = New Double(Length - 1) {}
             Dim i As Integer
             For i = 0 To Length - 1
                 ' Below any real value, so the first accepted maxima always fill the list.
-                AnalysisInterval.YArray(i) = -1.0E+20
+                Maxima.YArray(i) = -1.0E+20
             Next
 
-            For Index1 = 1 To YArray.Length - 2
+            For Candidate = 1 To YArray.Length - 2
 
-                If Index1 - Interval >= 0 Then Index23 = Index1 - Interval Else Index23 = 0
-                If Index1 + Interval <= YArray.Length - 1 Then Index4 = Index1 + Interval Else Index4 = YArray.Length - 1
+                If Candidate - Interval >= 0 Then WindowStart = Candidate - Interval Else WindowStart = 0
+                If Candidate + Interval <= YArray.Length - 1 Then WindowEnd = Candidate + Interval Else WindowEnd = YArray.Length - 1
 
                 ' A candidate must lie at least two samples after the previous accepted
                 ' maximum. LastMaximum starts at 0, so index 1 can never be taken, and the
                 ' first and last samples are never candidates either.
-                Search2 = Index1 - LastMaximum > 1
+                IsMaximum = Candidate - LastMaximum > 1
 
                 ' Strictly greater than the points before and at least equal to the points
                 ' after, so on a plateau the earliest sample wins.
-                If Index23 < Index1 Then
-                    For Search1 = Index23 To Index1 - 1
-                        Search2 = Search2 And YArray(Index1) > YArray(Search1)
+                If WindowStart < Candidate Then
+                    For Index = WindowStart To Candidate - 1
+                        IsMaximum = IsMaximum And YArray(Candidate) > YArray(Index)
                     Next
                 End If
 
-                If Index4 > Index1 Then
-                    For Search1 = Index1 + 1 To Index4
-                        Search2 = Search2 And YArray(Index1) >= YArray(Search1)
+                If WindowEnd > Candidate Then
+                    For Index = Candidate + 1 To WindowEnd
+                        IsMaximum = IsMaximum And YArray(Candidate) >= YArray(Index)
                     Next
                 End If
 
-                If Search2 Then
-                    LastMaximum = Index1
+                If IsMaximum Then
+                    LastMaximum = Candidate
                     ' Insertion into the descending list: the value goes into the first slot
                     ' it beats, and the shift drops the smallest entry. E.g. with Length 2,
                     ' peaks 5, 3 and 7 in that order give [5, -1E+20], then [5, 3], then [7,
                     ' 5].
-                    For Search1 = 0 To AnalysisInterval.YArray.Length - 1
-                        If YArray(Index1) > AnalysisInterval.YArray(Search1) Then
-                            'YArray(Index1) greater than one of the result array members: Because array is sorted, it is greater than the smallest
+                    For Index = 0 To Maxima.YArray.Length - 1
+                        If YArray(Candidate) > Maxima.YArray(Index) Then
+                            'YArray(Candidate) greater than one of the result array members: Because array is sorted, it is greater than the smallest
                             'Do not bother if already greatest member
-                            If Not Search1 = AnalysisInterval.YArray.Length - 1 Then
+                            If Not Index = Maxima.YArray.Length - 1 Then
                                 'Move smaller members one down
-                                For Index23 = AnalysisInterval.YArray.Length - 2 To Search1 Step -1
-                                    AnalysisInterval.YArray(Index23 + 1) = AnalysisInterval.YArray(Index23)
-                                    AnalysisInterval.XArray(Index23 + 1) = AnalysisInterval.XArray(Index23)
+                                For Position As Integer = Maxima.YArray.Length - 2 To Index Step -1
+                                    Maxima.YArray(Position + 1) = Maxima.YArray(Position)
+                                    Maxima.XArray(Position + 1) = Maxima.XArray(Position)
                                 Next
                             End If
                             'Fill the empty position
-                            AnalysisInterval.XArray(Search1) = XArray(Index1)
-                            AnalysisInterval.YArray(Search1) = YArray(Index1)
+                            Maxima.XArray(Index) = XArray(Candidate)
+                            Maxima.YArray(Index) = YArray(Candidate)
                             'Exit For- pattern
                             Exit For
                         End If
@@ -173,7 +173,7 @@ Public Class DelayMeasurementFunctions
             Next
         End If
 
-        Return AnalysisInterval
+        Return Maxima
 
     End Function
 
@@ -219,28 +219,28 @@ Public Class DelayMeasurementFunctions
 
         Dim Counter1 As Integer, Counter2 As Integer
         Dim Result(Values.Length - 1) As Single
-        Dim Delta As Single, Test As Single, Start As Short, Stop1 As Integer
+        Dim Count As Single, Sum As Single, Start As Short, Finish As Integer
 
         For Counter1 = 0 To Values.Length - 1
             Start = -Interval
-            Stop1 = Interval
+            Finish = Interval
             If Counter1 + Start < 0 Then
                 Start = -Counter1
-                Stop1 = -Start
+                Finish = -Start
             End If
-            If Counter1 + Stop1 > Values.Length - 1 Then
-                Stop1 = Values.Length - 1 - Counter1
-                Start = -Stop1
+            If Counter1 + Finish > Values.Length - 1 Then
+                Finish = Values.Length - 1 - Counter1
+                Start = -Finish
             End If
-            Test = 0.0F : Delta = 0.0F
-            For Counter2 = Start To Stop1
+            Sum = 0.0F : Count = 0.0F
+            For Counter2 = Start To Finish
                 ' Values are treated as levels in dB. Each is turned into a linear amplitude,
                 ' the window is averaged linearly and the mean converted back. E.g. 0 dB and
                 ' -20 dB give (1 + 0.1) / 2 = 0.55, which is -5.19 dB.
-                Test += 10 ^ (Values(Counter1 + Counter2) / 20.0!)
-                Delta += 1
+                Sum += 10 ^ (Values(Counter1 + Counter2) / 20.0!)
+                Count += 1
             Next
-            Result(Counter1) = 20 * System.Math.Log10(Test / Delta)
+            Result(Counter1) = 20 * System.Math.Log10(Sum / Count)
         Next
 
         Return Result
