@@ -878,7 +878,7 @@ Public Class DelayMeasurementFunctions
     ''' </summary>
     Public Function CurveDiagram(ByVal XValues() As Double, ByVal YValues() As Double) As System.Drawing.Image
 
-        Dim MaxText As String, MaxDisplay As Double, MaxTime As Double, Dat As IDataObject
+        Dim ValueText As String, MaxDisplay As Double, MaxTime As Double, Dat As IDataObject
 
         'Evaluate and output values to UPV.
         MaxDisplay = Maximum(YValues)
@@ -887,13 +887,13 @@ Public Class DelayMeasurementFunctions
         UPVCommand("DISPlay:SWEep:A:TOP " & MaxDisplay.ToString("0.0####") & " V")
         UPVCommand("DISPlay:SWEep:X:RIGHt " & MaxTime.ToString("0.0####") & " Hz")
 
-        MaxText = Assemble(XValues)
+        ValueText = Assemble(XValues)
 
-        UPVCommand("TRAC:SWEep:STORE:AX " & MaxText)
+        UPVCommand("TRAC:SWEep:STORE:AX " & ValueText)
 
-        MaxText = Assemble(YValues)
+        ValueText = Assemble(YValues)
 
-        UPVCommand("TRAC:SWEep:STORE:AY " & MaxText)
+        UPVCommand("TRAC:SWEep:STORE:AY " & ValueText)
 
         UPVCommand("SYSTem:DISPlay:SCPiupdate ON")
         UPVCommand("DISPlay:SWEep:SHOW OFF")
@@ -921,17 +921,17 @@ Public Class DelayMeasurementFunctions
         ' Lag count is CorrLength / SpeedFactor and the analysed span is AnaLength × 48
         ' samples, e.g. 32768 / 2 = 16384 lags over 725 × 48 = 34800 samples.
         Dim Correlator As New FastCorrelator(CorrLength / _SpeedFactor, AnaLength * 48, Bidirectional)
-        Dim PreviousError As Boolean = True
+        Dim OpenedWindow As Boolean = True
 
         Try
             'Going through the entire sweep with the speedfactor would be too long.
             'Therefore look for approx. delay in coarse screen
 
-            PreviousError = Not MeasureBox.Visible
+            OpenedWindow = Not MeasureBox.Visible
 
             ' True only when this call opened the progress window, and only then is it hidden
             ' again. A batch run that shows the window keeps it open between measurements.
-            If PreviousError Then
+            If OpenedWindow Then
                 MeasureBox.InfoText = "Delay"
                 MeasureBox.Show()
             End If
@@ -989,7 +989,7 @@ Public Class DelayMeasurementFunctions
 
             CrossCorrelation = Smooth(CrossCorrelation, 5)
 
-            Dim SimpleArray(PointCount - 1) As Single
+            Dim LagTimes(PointCount - 1) As Single
 
             ' The -0.001 makes an exact half round down, e.g. CorrLength 3 gives 1 rather than
             ' 2. For an even length such as 32768 it gives 16384.
@@ -1002,9 +1002,9 @@ Public Class DelayMeasurementFunctions
                     ' 100 at SpeedFactor 2 gives 200 / 48 = 4.167 ms. In bidirectional mode
                     ' the axis starts half of CorrLength in undecimated samples before zero,
                     ' e.g. 16384 / 48 = 341.33 ms.
-                    SimpleArray(DelayIteration) = ((DelayIteration * _SpeedFactor) - CorrelationInterval) / 48
+                    LagTimes(DelayIteration) = ((DelayIteration * _SpeedFactor) - CorrelationInterval) / 48
                 Else
-                    SimpleArray(DelayIteration) = (DelayIteration * _SpeedFactor) / 48
+                    LagTimes(DelayIteration) = (DelayIteration * _SpeedFactor) / 48
                 End If
             Next
 
@@ -1012,11 +1012,11 @@ Public Class DelayMeasurementFunctions
 
             ' Keeps the two highest peaks. Each must dominate 20 lag points on both sides,
             ' which is 20 × SpeedFactor / 48 ms, about 0.83 ms at SpeedFactor 2.
-            Dim ResultArray As Curve = AbsoluteMaxima(SimpleArray, CrossCorrelation, 20, 2)
+            Dim ResultArray As Curve = AbsoluteMaxima(LagTimes, CrossCorrelation, 20, 2)
             If _BreakMeasurement Then EndMeasuring() : Return False
 
             'Maximum length of result field
-            Dim AppCompressionFactor As Integer = Math.Round((SimpleArray.Length / 300) - 0.5)
+            Dim AppCompressionFactor As Integer = Math.Round((LagTimes.Length / 300) - 0.5)
 
             'Dimension and clear result field
             ReDim YValues(Math.Round(CInt(PointCount / AppCompressionFactor) - 0.5))
@@ -1029,7 +1029,7 @@ Public Class DelayMeasurementFunctions
                 YValues(DelayIteration) = -1.0E+20
                 For SubIteration = 1 To AppCompressionFactor - 1
                     DummyY = Math.Abs(CrossCorrelation(AppCompressionFactor * DelayIteration + SubIteration))
-                    DummyX = SimpleArray(AppCompressionFactor * DelayIteration + SubIteration)
+                    DummyX = LagTimes(AppCompressionFactor * DelayIteration + SubIteration)
                     If DummyY > YValues(DelayIteration) Then
                         YValues(DelayIteration) = DummyY : XValues(DelayIteration) = DummyX
                     End If
@@ -1037,7 +1037,7 @@ Public Class DelayMeasurementFunctions
             Next
 
             ' The last display point takes the maximum of the remaining tail. Its time is
-            ' computed from the group position rather than read from SimpleArray.
+            ' computed from the group position rather than read from LagTimes.
             If CrossCorrelation.Length > AppCompressionFactor * (YValues.Length - 2) + AppCompressionFactor Then
                 XValues(YValues.Length - 1) = (AppCompressionFactor * (YValues.Length - 0.5)) * _SpeedFactor / 48.0!
                 YValues(YValues.Length - 1) = Math.Abs(CrossCorrelation(AppCompressionFactor * (YValues.Length - 2)))
@@ -1070,7 +1070,7 @@ Public Class DelayMeasurementFunctions
                 SN = 1.0
             End If
 
-            If PreviousError Then MeasureBox.Hide()
+            If OpenedWindow Then MeasureBox.Hide()
 
             ' A low S/N still returns True but leaves DelayResult at the NaN sentinel.
             ' RunMultiple counts that as a failed attempt and retries.
@@ -1104,15 +1104,15 @@ Public Class DelayMeasurementFunctions
         Dim Delayiteration As Integer, SubIteration As Integer
         Dim CorrelationInterval As Double
         Dim Correlator As New FastCorrelator(CorrLength / _SpeedFactor, AnaLength * 48, Bidirectional, CalcLength)
-        Dim PreviousError As Boolean = True
+        Dim OpenedWindow As Boolean = True
 
         Try
             'Going through the entire sweep with the speedfactor would be too long.
             'Therefore look for approx. delay in coarse screen
 
-            PreviousError = Not MeasureBox.Visible
+            OpenedWindow = Not MeasureBox.Visible
 
-            If PreviousError Then
+            If OpenedWindow Then
                 MeasureBox.InfoText = "Delay"
                 MeasureBox.Show()
             End If
@@ -1158,25 +1158,25 @@ Public Class DelayMeasurementFunctions
 
             CrossCorrelation = Smooth(CrossCorrelation, 5)
 
-            Dim SimpleArray(PointCount - 1) As Single
+            Dim LagTimes(PointCount - 1) As Single
 
             If Bidirectional Then CorrelationInterval = Math.Round(0.5 * CorrLength - 0.001)
 
             For Delayiteration = 0 To PointCount - 1
                 If Bidirectional Then
-                    SimpleArray(Delayiteration) = ((Delayiteration * _SpeedFactor) - CorrelationInterval) / 48
+                    LagTimes(Delayiteration) = ((Delayiteration * _SpeedFactor) - CorrelationInterval) / 48
                 Else
-                    SimpleArray(Delayiteration) = (Delayiteration * _SpeedFactor) / 48
+                    LagTimes(Delayiteration) = (Delayiteration * _SpeedFactor) / 48
                 End If
             Next
 
             If _BreakMeasurement Then EndMeasuring() : Return False
 
-            Dim ResultArray As Curve = AbsoluteMaxima(SimpleArray, CrossCorrelation, 20, 2)
+            Dim ResultArray As Curve = AbsoluteMaxima(LagTimes, CrossCorrelation, 20, 2)
             If _BreakMeasurement Then EndMeasuring() : Return False
 
             'Maximum length of result field
-            Dim AppCompressionFactor As Integer = Math.Round((SimpleArray.Length / 300) - 0.5)
+            Dim AppCompressionFactor As Integer = Math.Round((LagTimes.Length / 300) - 0.5)
 
             'Dimension and clear result field
             ReDim YValues(Math.Round(CInt(PointCount / AppCompressionFactor) - 0.5))
@@ -1189,7 +1189,7 @@ Public Class DelayMeasurementFunctions
                 YValues(Delayiteration) = -1.0E+20
                 For SubIteration = 1 To AppCompressionFactor - 1
                     DummyY = Math.Abs(CrossCorrelation(AppCompressionFactor * Delayiteration + SubIteration))
-                    DummyX = SimpleArray(AppCompressionFactor * Delayiteration + SubIteration)
+                    DummyX = LagTimes(AppCompressionFactor * Delayiteration + SubIteration)
                     If DummyY > YValues(Delayiteration) Then
                         YValues(Delayiteration) = DummyY : XValues(Delayiteration) = DummyX
                     End If
@@ -1222,7 +1222,7 @@ Public Class DelayMeasurementFunctions
                 SN = 1.0
             End If
 
-            If PreviousError Then MeasureBox.Hide()
+            If OpenedWindow Then MeasureBox.Hide()
 
             If SN < MinSN Then
                 _ErrorMessage = "S/N in delay measurement below specified minimum."
@@ -1253,11 +1253,11 @@ Public Class DelayMeasurementFunctions
         Dim Result As Boolean = False, TotalTimeText As String, DelayIteration As Integer
         Dim PointsText As String, MaxStep As Integer
         Dim TotalTime As Double
-        Dim PreviousError As Boolean = True
+        Dim OpenedWindow As Boolean = True
 
         Try
-            PreviousError = Not MeasureBox.Visible
-            If PreviousError Then
+            OpenedWindow = Not MeasureBox.Visible
+            If OpenedWindow Then
                 MeasureBox.InfoText = "Delay"
                 MeasureBox.Show()
             End If
@@ -1276,7 +1276,7 @@ Public Class DelayMeasurementFunctions
             If _BreakMeasurement Then EndMeasuring() : Return False
 
             Dim ArrayError As Boolean = False
-            Dim FirstCall As Boolean = False, SecondCall As Boolean = False
+            Dim Doubled As Boolean = False, Halved As Boolean = False
             Dim PointsArray() As Double
             Dim TimeArray() As Double, AmpArray() As Double
 
@@ -1301,17 +1301,17 @@ Public Class DelayMeasurementFunctions
                 ' Counts are judged against the on-time read back above: fewer than 0.8 times
                 ' it is too few, more than 1.2 times it is too many.
                 If PointsArray.Length < 0.8 * TotalTime Then
-                    If Not FirstCall Then
+                    If Not Doubled Then
                         MinAmplitude = 0.5 * MinAmplitude
-                        SecondCall = True
+                        Halved = True
                     Else
                         ArrayError = True
                     End If
                 End If
                 If PointsArray.Length > 1.2 * TotalTime Or (PointsArray(PointsArray.Length - 1) - PointsArray(0)) > (TotalTime / 1000.0 + 0.005) Then
-                    If Not SecondCall Then
+                    If Not Halved Then
                         MinAmplitude = 2 * MinAmplitude
-                        FirstCall = True
+                        Doubled = True
                     Else
                         ArrayError = True
                     End If
@@ -1331,7 +1331,7 @@ Public Class DelayMeasurementFunctions
             If _BreakMeasurement Then EndMeasuring() : Return False
             AmpArray = ToValField(PointsText)
 
-            Dim CorrelationInterval As Integer
+            Dim SubIteration As Integer
 
             'Maximum length of delay field for graphic output
             MaxStep = Math.Round((TimeArray.Length / 300) - 0.5)
@@ -1345,9 +1345,9 @@ Public Class DelayMeasurementFunctions
             'Define maxmimum of raw data in MaxStep intervals
             For DelayIteration = 0 To YValues.Length - 2
                 YValues(DelayIteration) = -1.0E+20
-                For CorrelationInterval = 1 To MaxStep - 1
-                    DummyY = Math.Abs(AmpArray(MaxStep * DelayIteration + CorrelationInterval))
-                    DummyX = TimeArray(MaxStep * DelayIteration + CorrelationInterval)
+                For SubIteration = 1 To MaxStep - 1
+                    DummyY = Math.Abs(AmpArray(MaxStep * DelayIteration + SubIteration))
+                    DummyX = TimeArray(MaxStep * DelayIteration + SubIteration)
                     If DummyY > YValues(DelayIteration) Then
                         YValues(DelayIteration) = DummyY : XValues(DelayIteration) = DummyX
                     End If
@@ -1357,10 +1357,10 @@ Public Class DelayMeasurementFunctions
             If AmpArray.Length > MaxStep * (YValues.Length - 2) + MaxStep Then
                 XValues(YValues.Length - 1) = TimeArray(MaxStep * (YValues.Length - 2))
                 YValues(YValues.Length - 1) = Math.Abs(AmpArray(MaxStep * (YValues.Length - 2)))
-                For CorrelationInterval = MaxStep * (YValues.Length - 2) + 1 To AmpArray.Length - 1
-                    DummyY = Math.Abs(AmpArray(CorrelationInterval))
+                For SubIteration = MaxStep * (YValues.Length - 2) + 1 To AmpArray.Length - 1
+                    DummyY = Math.Abs(AmpArray(SubIteration))
                     If DummyY > YValues(YValues.Length - 1) Then
-                        YValues(YValues.Length - 1) = DummyY : XValues(YValues.Length - 1) = TimeArray(CorrelationInterval)
+                        YValues(YValues.Length - 1) = DummyY : XValues(YValues.Length - 1) = TimeArray(SubIteration)
                     End If
                 Next
             End If
@@ -1370,7 +1370,7 @@ Public Class DelayMeasurementFunctions
                 DelayResult = Val(PointsArray(0))
                 Result = True
             Else
-                If PreviousError Then MeasureBox.Hide()
+                If OpenedWindow Then MeasureBox.Hide()
                 _ErrorMessage = "No signal."
             End If
 
@@ -1389,10 +1389,10 @@ Public Class DelayMeasurementFunctions
     ''' </summary>
     Public Function RunMultiple(ByVal Direction As String, ByVal SpeedFactor As Byte, ByVal MinSN As Double, ByVal MinDelay As Double, ByVal Subtract As Double, ByVal Count As Integer, ByVal CurveDirectory As String, ByVal Identifier As String, ByRef Result As TableCollection.DelayResultDataTable, ByRef NewRows() As System.Data.DataRow, ByRef Break As Boolean) As Boolean
 
-        Dim CorrelationInterval As Integer = 32768, CorrelationDelay As Integer = 725
+        Dim CorrelationLength As Integer = 32768, AnalysisLength As Integer = 725
         Dim Curve() As Double, Amplitude() As Double, SN As Double, Delay As Double, CurveFileName As String
         Dim DelayIteration As Integer, CurveIt As Integer
-        Dim DefaultDirectory As String
+        Dim SourceFunction As String
 
         Try
 
@@ -1412,35 +1412,35 @@ Public Class DelayMeasurementFunctions
 
             System.Windows.Forms.Application.DoEvents()
 
-            DefaultDirectory = UPVQuery("SOUR:FUNC?")
+            SourceFunction = UPVQuery("SOUR:FUNC?")
             If _BreakMeasurement Then EndMeasuring() : Return False
             ' Option Compare Text makes this and every other string = and Select Case in this
             ' file case-insensitive, so "play", the wave file names below and the "Aborted"
             ' marker match in any letter case.
-            If DefaultDirectory = "PLAY" Then
+            If SourceFunction = "PLAY" Then
 
-                Dim TestText As String = UPVQuery("MMEM:LOAD:ARB?")
+                Dim SignalPath As String = UPVQuery("MMEM:LOAD:ARB?")
                 If _BreakMeasurement Then EndMeasuring() : Return False
-                Dim RawSetup As String = TestText.Substring(TestText.LastIndexOf("\"c) + 1)
+                Dim RawSignal As String = SignalPath.Substring(SignalPath.LastIndexOf("\"c) + 1)
 
-                Dim SetupName As String = RawSetup.TrimEnd("'"c)
+                Dim SignalName As String = RawSignal.TrimEnd("'"c)
                 ' The forward-slash pass runs only when the backslash pass removed nothing at
                 ' all, that is, the reply had neither a backslash nor a trailing quote. With
                 ' no backslash, LastIndexOf gives -1 and Substring(0) keeps the whole reply.
-                If SetupName.Length = TestText.Length Then
-                    RawSetup = TestText.Substring(TestText.LastIndexOf("/"c) + 1)
-                    SetupName = RawSetup.TrimEnd("'"c)
+                If SignalName.Length = SignalPath.Length Then
+                    RawSignal = SignalPath.Substring(SignalPath.LastIndexOf("/"c) + 1)
+                    SignalName = RawSignal.TrimEnd("'"c)
                 End If
 
                 ' Any other file name keeps the values set at the declaration, 32768 and 725,
                 ' the same as for CSS_32k_48kHz.wav.
-                Select Case SetupName
+                Select Case SignalName
                     Case "CSS_32k_48kHz.wav"
-                        CorrelationInterval = 32768
-                        CorrelationDelay = 725
+                        CorrelationLength = 32768
+                        AnalysisLength = 725
                     Case "CSS_64k_48kHz.wav"
-                        CorrelationInterval = 65536
-                        CorrelationDelay = 1450
+                        CorrelationLength = 65536
+                        AnalysisLength = 1450
                 End Select
 
                 ' NewRows is sized up front. On an early return, the entries for unfinished
@@ -1463,7 +1463,7 @@ Public Class DelayMeasurementFunctions
                     ' failure ends the run. DelayMeasurement resets Delay to the sentinel at
                     ' its start, so a value from the previous iteration cannot end this loop.
                     Do
-                        If DelayMeasurement(MinDelay, CorrelationInterval, CorrelationDelay, MinSN, False, Curve, Amplitude, Delay, SN) Then
+                        If DelayMeasurement(MinDelay, CorrelationLength, AnalysisLength, MinSN, False, Curve, Amplitude, Delay, SN) Then
                             ' A True return with Delay still at the sentinel means the S/N
                             ' check failed. It falls to the Else branch and counts as a failed
                             ' attempt.
@@ -1473,14 +1473,14 @@ Public Class DelayMeasurementFunctions
 
                                 RowExt.Item("No") = CurveIt
                                 RowExt.Item("Direction") = Direction
-                                RowExt.Item("Signal") = SetupName
+                                RowExt.Item("Signal") = SignalName
                                 RowExt.Item("SpeedFactor") = SpeedFactor
                                 RowExt.Item("SubtractDelay") = Subtract
                                 RowExt.Item("Delay") = DelayValue
                                 RowExt.Item("SignalToNoise") = SN
 
                                 ResultBox.Direction = Direction
-                                ResultBox.Signal = SetupName
+                                ResultBox.Signal = SignalName
                                 ResultBox.MainResult = DelayValue.ToString("0.000 ms")
                                 ResultBox.SecondaryResult = SN.ToString("0.000")
 
@@ -1565,10 +1565,10 @@ Public Class DelayMeasurementFunctions
     ''' </summary>
     Public Function LengthRunMultiple(ByVal Direction As String, ByVal SpeedFactor As Byte, ByVal CalcLength As Integer, ByVal MinSN As Double, ByVal MinDelay As Double, ByVal Subtract As Double, ByVal Count As Integer, ByVal CurveDirectory As String, ByVal WorkingDirectory As String, ByVal Identifier As String, ByRef Result As TableCollection.DelayResultDataTable, ByRef NewRows() As System.Data.DataRow, ByRef Break As Boolean) As Boolean
 
-        Dim CorrelationInterval As Integer = 32768, CorrelationDelay As Integer = 725
+        Dim CorrelationLength As Integer = 32768, AnalysisLength As Integer = 725
         Dim Curve() As Double, Amplitude() As Double, SN As Double, Delay As Double, CurveFileName As String
         Dim DelayIteration As Integer, CurveIt As Integer, CurveImage As System.Drawing.Image
-        Dim DefaultDirectory As String
+        Dim SourceFunction As String
 
         Try
 
@@ -1588,28 +1588,28 @@ Public Class DelayMeasurementFunctions
             ' clipboard hardcopy.
             SetScreenshot(WorkingDirectory, 280, 200)
 
-            DefaultDirectory = UPVQuery("SOUR:FUNC?")
+            SourceFunction = UPVQuery("SOUR:FUNC?")
             If _BreakMeasurement Then MeasureBox.Hide() : ResultBox.Hide() : Return False
-            If DefaultDirectory = "PLAY" Then
+            If SourceFunction = "PLAY" Then
 
-                Dim TestText As String = UPVQuery("MMEM:LOAD:ARB?")
+                Dim SignalPath As String = UPVQuery("MMEM:LOAD:ARB?")
                 If _BreakMeasurement Then EndMeasuring() : Return False
-                Dim RawSetup As String = TestText.Substring(TestText.LastIndexOf("\"c) + 1)
+                Dim RawSignal As String = SignalPath.Substring(SignalPath.LastIndexOf("\"c) + 1)
 
-                Dim SetupName As String = RawSetup.TrimEnd("'"c)
+                Dim SignalName As String = RawSignal.TrimEnd("'"c)
 
-                If SetupName.Length = TestText.Length Then
-                    RawSetup = TestText.Substring(TestText.LastIndexOf("/"c) + 1)
-                    SetupName = RawSetup.TrimEnd("'"c)
+                If SignalName.Length = SignalPath.Length Then
+                    RawSignal = SignalPath.Substring(SignalPath.LastIndexOf("/"c) + 1)
+                    SignalName = RawSignal.TrimEnd("'"c)
                 End If
 
-                Select Case SetupName
+                Select Case SignalName
                     Case "CSS_32k_48kHz.wav"
-                        CorrelationInterval = 32768
-                        CorrelationDelay = 725
+                        CorrelationLength = 32768
+                        AnalysisLength = 725
                     Case "CSS_64k_48kHz.wav"
-                        CorrelationInterval = 65536
-                        CorrelationDelay = 1450
+                        CorrelationLength = 65536
+                        AnalysisLength = 1450
                 End Select
 
                 ReDim NewRows(Count - 1)
@@ -1625,14 +1625,14 @@ Public Class DelayMeasurementFunctions
                     RowExt.Item("Time") = System.DateTime.Now
                     Do
 
-                        If LengthDelayMeasurement(MinDelay, CorrelationInterval, CorrelationDelay, CalcLength, MinSN, False, Curve, Amplitude, Delay, SN) Then
+                        If LengthDelayMeasurement(MinDelay, CorrelationLength, AnalysisLength, CalcLength, MinSN, False, Curve, Amplitude, Delay, SN) Then
                             If Delay < NaN Then
                                 ' Successfully found a peak >=  variable Minimum above a 1 us zero interval.
                                 Dim DelayValue As Double = Delay - Subtract
 
                                 RowExt.Item("No") = CurveIt
                                 RowExt.Item("Direction") = Direction
-                                RowExt.Item("Signal") = SetupName
+                                RowExt.Item("Signal") = SignalName
                                 RowExt.Item("SpeedFactor") = SpeedFactor
                                 RowExt.Item("SubtractDelay") = Subtract
                                 RowExt.Item("Length") = CalcLength
@@ -1640,7 +1640,7 @@ Public Class DelayMeasurementFunctions
                                 RowExt.Item("SignalToNoise") = SN
 
                                 ResultBox.Direction = Direction
-                                ResultBox.Signal = SetupName
+                                ResultBox.Signal = SignalName
                                 ResultBox.MainResult = DelayValue.ToString("0.000 ms")
                                 ResultBox.SecondaryResult = SN.ToString("0.000")
                                 If _ShowCurve Then
@@ -1712,7 +1712,7 @@ Public Class DelayMeasurementFunctions
 
     Public Function Statistics(ByVal Direction As String, ByVal IgnoreHighest As Integer, ByVal IgnoreLowest As Integer, ByVal Identifier As String, ByRef ResultsTable As TableCollection.DelayResultDataTable, ByRef StatisticsTable As TableCollection.DelayStatisticsDataTable, ByRef NewRows() As System.Data.DataRow) As System.Data.DataRow
 
-        Dim RowIt As Integer, NewRowCount As Integer, SN() As Double, Calc() As Double, Time() As System.DateTime
+        Dim RowIt As Integer, NewRowCount As Integer, SN() As Double, Delays() As Double, Time() As System.DateTime
         Dim Calculation As TableCollection.DelayStatisticsRow
 
         Try
@@ -1721,18 +1721,18 @@ Public Class DelayMeasurementFunctions
             NewRowCount = NewRows.Length
 
             If NewRowCount > 0 Then
-                ReDim Calc(NewRowCount - 1) : ReDim SN(NewRowCount - 1) : ReDim Time(NewRowCount - 1)
+                ReDim Delays(NewRowCount - 1) : ReDim SN(NewRowCount - 1) : ReDim Time(NewRowCount - 1)
                 'Get values
                 Dim i As Integer
                 For i = 0 To NewRowCount - 1
                     ' An entry left as Nothing by an aborted run, or a DBNull value, throws
                     ' here. The Catch reports it and returns Nothing.
-                    Calc(i) = NewRows(i).Item("Delay")
+                    Delays(i) = NewRows(i).Item("Delay")
                     SN(i) = NewRows(i).Item("SignalToNoise")
                     Time(i) = NewRows(i).Item("Time")
                 Next i
                 'Sort
-                SortAscending(Calc)
+                SortAscending(Delays)
                 SortAscending(SN)
                 SortAscending(Time)
                 'Output
@@ -1752,9 +1752,9 @@ Public Class DelayMeasurementFunctions
                 ' Trimmed mean over the sorted delays, e.g. 10 values with IgnoreLowest 2 and
                 ' IgnoreHighest 2 average indices 2 to 7. If the ignore counts leave no
                 ' values, Average returns the NaN sentinel.
-                Calculation.Item("DelayAverage") = Average(Calc, IgnoreLowest, Calc.Length - IgnoreHighest - 1)
-                Calculation.Item("DelayMax") = Calc(Calc.Length - 1)
-                Calculation.Item("DelayMin") = Calc(0)
+                Calculation.Item("DelayAverage") = Average(Delays, IgnoreLowest, Delays.Length - IgnoreHighest - 1)
+                Calculation.Item("DelayMax") = Delays(Delays.Length - 1)
+                Calculation.Item("DelayMin") = Delays(0)
                 Calculation.Item("SNMax") = SN(SN.Length - 1)
                 Calculation.Item("SNMin") = SN(0)
                 Calculation.Item("AverageIdentifier") = Identifier
