@@ -274,7 +274,7 @@ Public Class Form1
     Private Function CheckWorkingDir() As Boolean
 
         Try
-            Dim NewDirectory As String
+            Dim TargetFile As String
             Dim FileEntry As String
             Dim FileFields() As String
 
@@ -285,8 +285,8 @@ Public Class Form1
                     For Each FileEntry In Directory.GetFiles(ProgramFileDirectory)
                         ' First creation copies without overwrite and writes no version.inf, so
                         ' the next start takes the full-copy path once more.
-                        NewDirectory = WorkingDir & "\" & FileEntry.Substring(FileEntry.LastIndexOf("\") + 1)
-                        File.Copy(FileEntry, NewDirectory)
+                        TargetFile = WorkingDir & "\" & FileEntry.Substring(FileEntry.LastIndexOf("\") + 1)
+                        File.Copy(FileEntry, TargetFile)
                     Next
                 End If
             Else
@@ -336,10 +336,10 @@ Public Class Form1
                 If AllCopied Then
                     If Directory.Exists(ProgramFileDirectory) Then
                         For Each FileEntry In Directory.GetFiles(ProgramFileDirectory)
-                            NewDirectory = WorkingDir & "\" & FileEntry.Substring(FileEntry.LastIndexOf("\") + 1)
+                            TargetFile = WorkingDir & "\" & FileEntry.Substring(FileEntry.LastIndexOf("\") + 1)
                             ' Overwrite is on, so an upgrade replaces any edited file in
                             ' WorkingDir that has the same name as a shipped file.
-                            File.Copy(FileEntry, NewDirectory, True)
+                            File.Copy(FileEntry, TargetFile, True)
                         Next
                     End If
                     If File.Exists(WorkingDir & "\version.inf") Then
@@ -445,38 +445,38 @@ Public Class Form1
                 AppendTrace("Command = " & CalCommand)
                 WriteLineDebugLog("Command = " & CalCommand)
 
-                Dim n As Boolean()
+                Dim ParameterTable As Boolean()
                 ' Under Option Compare Text this match ignores case, so "Run Single" selects the
                 ' same branch as "run single". The same holds for every "empty" test below.
                 Select Case CalCommand
                     Case "decoder calibration"
-                        n = DecoderCalParameters
+                        ParameterTable = DecoderCalParameters
                     Case "encoder calibration"
-                        n = EncoderCalParameters
+                        ParameterTable = EncoderCalParameters
                     Case "mobile input calibration"
-                        n = MobileInCalParameters
+                        ParameterTable = MobileInCalParameters
                     Case "mobile input speech calibration"
-                        n = MobileInCalParameters
+                        ParameterTable = MobileInCalParameters
                     Case "mobile output calibration"
-                        n = MobileOutCalParameters
+                        ParameterTable = MobileOutCalParameters
                     Case "in/out calibration"
-                        n = InOutCalParameters
+                        ParameterTable = InOutCalParameters
                     Case "in/out speech calibration"
-                        n = InOutCalParameters
+                        ParameterTable = InOutCalParameters
                     Case "load setup"
-                        n = LoadSetupParameters
+                        ParameterTable = LoadSetupParameters
                     Case "run single"
-                        n = RunSingleParameters
+                        ParameterTable = RunSingleParameters
                     Case "load delay setup"
-                        n = LoadDelaySetupParameters
+                        ParameterTable = LoadDelaySetupParameters
                     Case "load burst delay setup"
-                        n = LoadBurstDelaySetupParameters
+                        ParameterTable = LoadBurstDelaySetupParameters
                     Case "delay measurement"
-                        n = DelayMeasurementParameters
+                        ParameterTable = DelayMeasurementParameters
                     Case "burst delay measurement"
-                        n = BurstDelayMeasurementParameters
+                        ParameterTable = BurstDelayMeasurementParameters
                     Case "can average POLQA"
-                        n = NoParameters
+                        ParameterTable = NoParameters
                     Case Else
                         WriteErrorInfo("command invalid")
                         AppendTrace("command invalid")
@@ -499,7 +499,7 @@ Public Class Form1
                     Timeout = -1
                 End If
 
-                If n(3) Then
+                If ParameterTable(3) Then
                     SetupFile = ReadBuffer(3)
                     AppendTrace("Buffer(3) = " & SetupFile)
                     If SetupFile <> "empty" Then
@@ -522,7 +522,7 @@ Public Class Form1
                             Case "mobile input calibration"
                                 SetupFile = WorkingDir & "\UplinkCal.SET"
                                 AppendTrace("no setup file specified, using '" & SetupFile & "'")
-                                n = MobileInCalParameters
+                                ParameterTable = MobileInCalParameters
                             Case "mobile input speech calibration"
                                 SetupFile = WorkingDir & "\UplinkSpeechCal.SET"
                                 AppendTrace("no setup file specified, using '" & SetupFile & "'")
@@ -546,7 +546,7 @@ Public Class Form1
                 End If
 
 
-                If n(4) Then
+                If ParameterTable(4) Then
                     ReturnValue = ReadBuffer(4)
                     AppendTrace("Buffer(4) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -566,7 +566,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(5) Then
+                If ParameterTable(5) Then
                     ReturnValue = ReadBuffer(5)
                     AppendTrace("Buffer(5) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -581,7 +581,7 @@ Public Class Form1
                 End If
 
 
-                If n(6) Then
+                If ParameterTable(6) Then
                     ReturnValue = ReadBuffer(6)
                     AppendTrace("Buffer(6) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -596,7 +596,7 @@ Public Class Form1
                 End If
 
 
-                If n(7) Then
+                If ParameterTable(7) Then
                     ReturnValue = ReadBuffer(7)
                     AppendTrace("Buffer(7) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -619,7 +619,7 @@ Public Class Form1
                 End If
 
 
-                If n(8) Then
+                If ParameterTable(8) Then
                     ReturnValue = ReadBuffer(8)
                     AppendTrace("Buffer(8) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -638,7 +638,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(9) Then
+                If ParameterTable(9) Then
                     ReturnValue = ReadBuffer(9)
                     AppendTrace("Buffer(9) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -657,7 +657,7 @@ Public Class Form1
                 End If
 
 
-                If n(10) Then
+                If ParameterTable(10) Then
                     ReturnValue = ReadBuffer(10)
                     AppendTrace("Buffer(10) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -677,7 +677,7 @@ Public Class Form1
                 End If
 
 
-                If n(11) Then
+                If ParameterTable(11) Then
                     ReturnValue = ReadBuffer(11)
                     AppendTrace("Buffer(11) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -697,7 +697,7 @@ Public Class Form1
                 End If
 
 
-                If n(12) Then
+                If ParameterTable(12) Then
                     ReturnValue = ReadBuffer(12)
                     AppendTrace("Buffer(12) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -718,14 +718,14 @@ Public Class Form1
                                 CalCommand = "load delay setup" Or _
                                 CalCommand = "load burst delay setup" Then
                                 If GenChannel = 1 Then
-                                    ' n refers to the shared table field, not a copy, so this flag
-                                    ' stays set for the rest of the process, which handles one
-                                    ' command. Generator channel 1 pulls in the mobile input value
-                                    ' (buffer 17); channel 2 pulls in the encoder value (buffer
-                                    ' 15).
-                                    n(17) = True
+                                    ' ParameterTable refers to the shared table field, not a
+                                    ' copy, so this flag stays set for the rest of the process,
+                                    ' which handles one command. Generator channel 1 pulls in the
+                                    ' mobile input value (buffer 17); channel 2 pulls in the
+                                    ' encoder value (buffer 15).
+                                    ParameterTable(17) = True
                                 Else
-                                    n(15) = True
+                                    ParameterTable(15) = True
                                 End If
 
                             End If
@@ -739,7 +739,7 @@ Public Class Form1
                 End If
 
 
-                If n(13) Then
+                If ParameterTable(13) Then
                     ReturnValue = ReadBuffer(13)
                     AppendTrace("Buffer(13) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -762,9 +762,9 @@ Public Class Form1
                                     ' 16); channel 2 pulls in the decoder value (buffer 14). This
                                     ' matches the channel choice made in the setup branches of
                                     ' Form1_Load.
-                                    n(16) = True
+                                    ParameterTable(16) = True
                                 Else
-                                    n(14) = True
+                                    ParameterTable(14) = True
                                 End If
                             End If
 
@@ -781,7 +781,7 @@ Public Class Form1
                 ' Buffers 12 and 13 must be handled before this point because they can switch on
                 ' entries 14 to 17. Buffers 5 and 6 must come before 16 and 17 because the stored
                 ' filter name is compared with GenFilterFile and AnaFilterFile.
-                If n(14) Then
+                If ParameterTable(14) Then
                     ReturnValue = ReadBuffer(14)
                     AppendTrace("Buffer(14) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -808,7 +808,7 @@ Public Class Form1
                 End If
 
 
-                If n(15) Then
+                If ParameterTable(15) Then
                     ReturnValue = ReadBuffer(15)
                     AppendTrace("Buffer(15) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -830,7 +830,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(16) Then
+                If ParameterTable(16) Then
                     ReturnValue = ReadBuffer(16)
                     AppendTrace("Buffer(16) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -862,7 +862,7 @@ Public Class Form1
                 End If
 
 
-                If n(17) Then
+                If ParameterTable(17) Then
                     ReturnValue = ReadBuffer(17)
                     AppendTrace("Buffer(17) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -891,7 +891,7 @@ Public Class Form1
                 End If
 
 
-                If n(18) Then
+                If ParameterTable(18) Then
                     ReturnValue = ReadBuffer(18)
                     AppendTrace("Buffer(18) = " & ReturnValue)
                     If ReturnValue <> "empty" Then
@@ -911,7 +911,7 @@ Public Class Form1
                 End If
 
 
-                If n(19) Then
+                If ParameterTable(19) Then
                     ' The directory is created here, before any measurement, so a path that cannot
                     ' be created stops the run at the parameter stage.
                     DegradedDir = ReadBuffer(19)
@@ -932,7 +932,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(20) Then
+                If ParameterTable(20) Then
                     ReturnValue = ReadBuffer(20)
                     AppendTrace("Buffer(20) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -942,7 +942,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(21) Then
+                If ParameterTable(21) Then
                     ReturnValue = ReadBuffer(21)
                     AppendTrace("Buffer(21) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -953,7 +953,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(22) Then
+                If ParameterTable(22) Then
                     ReturnValue = ReadBuffer(22)
                     AppendTrace("Buffer(22) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -962,7 +962,7 @@ Public Class Form1
                         AnalysisLength = Val(ReturnValue)
                     End If
                 End If
-                If n(23) Then
+                If ParameterTable(23) Then
                     ReturnValue = ReadBuffer(23)
                     AppendTrace("Buffer(23) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -974,7 +974,7 @@ Public Class Form1
                         SpeedFactor = Val(ReturnValue)
                     End If
                 End If
-                If n(24) Then
+                If ParameterTable(24) Then
                     ReturnValue = ReadBuffer(24)
                     AppendTrace("Buffer(24) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -984,7 +984,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(25) Then
+                If ParameterTable(25) Then
                     ReturnValue = ReadBuffer(25)
                     AppendTrace("Buffer(25) = " & ReturnValue)
                     ' String.StartsWith ignores Option Compare Text and is case-sensitive, hence
@@ -1002,7 +1002,7 @@ Public Class Form1
 
                 End If
 
-                If n(26) Then
+                If ParameterTable(26) Then
                     ReturnValue = ReadBuffer(26)
                     AppendTrace("Buffer(26) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -1012,7 +1012,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(27) Then
+                If ParameterTable(27) Then
                     ReturnValue = ReadBuffer(27)
                     AppendTrace("Buffer(27) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -1022,7 +1022,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(28) Then
+                If ParameterTable(28) Then
                     ReturnValue = ReadBuffer(28)
                     AppendTrace("Buffer(28) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -1036,7 +1036,7 @@ Public Class Form1
 
                 End If
 
-                If n(29) Then
+                If ParameterTable(29) Then
                     ReturnValue = ReadBuffer(29)
                     AppendTrace("Buffer(29) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -1050,7 +1050,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(30) Then
+                If ParameterTable(30) Then
                     ReturnValue = ReadBuffer(30)
                     AppendTrace("Buffer(30) = " & ReturnValue)
                     If ReturnValue = "empty" Then
@@ -1064,7 +1064,7 @@ Public Class Form1
                     End If
                 End If
 
-                If n(31) Then
+                If ParameterTable(31) Then
                     ReturnValue = ReadBuffer(31)
                     AppendTrace("Buffer(31) = " & ReturnValue)
                     If ReturnValue = "empty" Then
